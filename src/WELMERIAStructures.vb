@@ -1,0 +1,69 @@
+Namespace Global.WELMERIA.Web.Structures
+    Public Class WELMERIAStructures
+        Public Enum enum_SharcExecType
+            ExecNonQuery = 0
+            Execute = 0
+            enm_executegldt = 0
+            ExecReader = 1
+            FirstRowOfFirstTableInDataset = 1
+            enm_executemultrowdr = 1
+            ExecScalar = 2
+            FirstColumOfFirstRowInDataset = 2
+            enm_executesingleval = 2
+            ExecDataSet = 3
+            Dataset = 3
+            enm_executeglds = 3
+            ExecDataTable = 4
+            Datatable = 4
+            ExecDataRow = 5
+        End Enum
+
+        Public Enum shPageMode
+            Append = 1
+            shPageMode_Insert = 1
+            Edit = 2
+            shModeEdit = 2
+            shPageMode_Edit = 2
+            Delete = 3
+            shPageMode_Delete = 3
+            Display = 4
+            Querize = 4
+            shPageMode_Search = 4
+        End Enum
+
+        Public Enum shDataType
+            sdtString = 0
+            shDatatype_text = 0
+            sdtDecimal = 1
+            sdtLong = 1
+            sdtInteger = 1
+            shDatatype_number = 1
+            sdtDate = 2
+            shDatatype_Date = 2
+        End Enum
+
+        Public Enum shRegisterJsScript
+            ClientScript = 1
+            ScriptManager = 2
+        End Enum
+
+        Public Enum NifCountries
+            Portugal = 1
+            Spain = 2
+        End Enum
+
+        Public Class WelmeriaFormat
+            ' The text SQL Server reads after "set dateformat dmy".
+            Public Shared Function ConvertDateTimeToDBString(ByVal p_Date As Date) As String
+                Return p_Date.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
+            End Function
+        End Class
+    End Class
+End Namespace
+
+Public Class SHARC_Utility
+    Public Enum FormMode
+        Add
+        Modify
+    End Enum
+End Class
