@@ -455,7 +455,7 @@ Public Class SHARC_Page_Edit
                 ' A startup script is emitted at the end of the form, so frmEntry.btnSave already
                 ' exists when the handler is attached. The page must have a form named frmEntry
                 ' containing a button named btnSave.
-                Page.ClientScript.RegisterStartupScript(Type.GetType("System"), "aa", "<script language='javascript'>  function deleteconfirm() { if(confirm('Confirm Deletion')==false) { window.event.returnValue = false; } } window.frmEntry.btnSave.onclick=deleteconfirm; </script>")
+                Page.ClientScript.RegisterStartupScript(Me.GetType, "aa", "<script language='javascript'>  function deleteconfirm() { if(confirm('Confirm Deletion')==false) { window.event.returnValue = false; } } window.frmEntry.btnSave.onclick=deleteconfirm; </script>")
             End If
         End If
     End Sub
@@ -485,7 +485,7 @@ Public Class SHARC_Page_Listing
         ' The flag is cleared below on every load, postbacks included, so the alert shows only on
         ' the first load after it is set.
         If Session.Contents("saved") = "True" Then
-            Page.ClientScript.RegisterClientScriptBlock(Type.GetType("System"), "SavedMessage", "<script language='javascript'>  window.alert('Data Saved'); </script>")
+            Page.ClientScript.RegisterClientScriptBlock(Me.GetType, "SavedMessage", "<script language='javascript'>  window.alert('Data Saved'); </script>")
         End If
         Session.Contents("saved") = ""
     End Sub

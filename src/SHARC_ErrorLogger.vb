@@ -25,7 +25,7 @@ Public Class SHARC_ErrorLogger
 
         Dim filePath As String = currentContext.Server.MapPath(ConfigurationManager.AppSettings.Item("ErrorLogFile"))
         Dim offset_from_GMT_ As Integer
-        offset_from_GMT_ = Date.Compare(Date.Now, Date.UtcNow)
+        offset_from_GMT_ = TimeZoneInfo.Local.GetUtcOffset(Date.Now).Hours
         Dim offset_str As String
         If offset_from_GMT_ > 0 Then offset_str = "+" Else offset_str = ""
         Dim currentTime As String = DateTime.Now.Year.ToString & "." & DateTime.Now.Month.ToString & "." & DateTime.Now.Day.ToString & " @ " & DateTime.Now.Hour.ToString & ":" & DateTime.Now.Minute.ToString & ":" & DateTime.Now.Second.ToString & " (GMT " & offset_str & offset_from_GMT_.ToString & ")"

@@ -115,10 +115,10 @@ Public Class SHARC_NewSave
                 lstrsql = " SELECT ISNull(MAX(DocumentDetail_Id),0) + 1 AS NextID " & _
                                   "FROM fin_client_document_detail "
 
-                lstrsql = lstrsql & " Where DocumentDetail_Id=?"
+                lstrsql = lstrsql & " Where Document_Id=?"
 
                 Dim cmdID As New OleDbCommand(lstrsql, odbConn, modtTransaction)
-                cmdID.Parameters.AddWithValue("@DocumentDetail_Id", mIntnextid)
+                cmdID.Parameters.AddWithValue("@Document_Id", mIntnextid)
                 lIntnextid = Integer.Parse(cmdID.ExecuteScalar.ToString)
 
                 Dim i As Integer
@@ -171,7 +171,7 @@ Public Class SHARC_NewSave
             For i = 0 To dstData.Tables.Count - 1
 
                 tbl = dstData.Tables(i)
-
+                If tbl.Rows.Count > 0 Then BeforeSave(tbl, IIf(tbl.Rows(0).RowState = DataRowState.Added, SHARC_Utility.FormMode.Add, SHARC_Utility.FormMode.Modify))
             Next
 
 

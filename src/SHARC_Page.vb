@@ -165,6 +165,7 @@ Public Class SHARC_Page
         Dim QueryStringMode As String
         Dim spath As String
         spath = Request.ServerVariables("PATH_INFO")
+        SecurityCheckAndRedirect()
 
         If InStr(spath, "/sessiontransfer.aspx", CompareMethod.Text) = 0 And InStr(spath, "/login.aspx", CompareMethod.Text) = 0 And _
             InStr(spath, "login", CompareMethod.Text) = 0 And InStr(spath, "/Securelogin.aspx", CompareMethod.Text) = 0 And _
@@ -336,7 +337,7 @@ Public Class SHARC_Page
         'If you do validations - check the speical privileges and then implement them on deletebuttonclick event
         'If you have master and detail table - Find the data type of the master id field - If it is string or identity type;  call recursively on the same function (tablename,parentid) - If the master id field type id maxid type pass the id value to the function 
         'Array of shFieldonPage through which we will be going through to create insert and update sqls
-        Dim totalfields(0) As shFieldonPage
+        Dim totalfields(-1) As shFieldonPage
 
         Dim ColumnName As String = ""
         Dim ColumnValue As String = ""
@@ -421,7 +422,7 @@ Public Class SHARC_Page
         ElseIf Mode = shPageMode.Delete Then
             sharcExecute("delete from " & p_TableName & " where " & IdField & " ='" & Replace(IdValue, "'", "''") & "'", enum_SharcExecType.Execute)
         End If
-        CContext.Items.Add("saved", "True")
+        Session.Contents("saved") = "True"
     End Sub
 
     ''p_OperationGroup parameter added not to disturb other modules 
@@ -433,7 +434,7 @@ Public Class SHARC_Page
         'If you do validations - check the speical privileges and then implement them on deletebuttonclick event
         'If you have master and detail table - Find the data type of the master id field - If it is string or identity type;  call recursively on the same function (tablename,parentid) - If the master id field type id maxid type pass the id value to the function 
         'Array of shFieldonPage through which we will be going through to create insert and update sqls
-        Dim totalfields(0) As shFieldonPage
+        Dim totalfields(-1) As shFieldonPage
         Dim ColumnName As String
         Dim ColumnValue As String
 
@@ -521,7 +522,7 @@ Public Class SHARC_Page
         ElseIf Mode = shPageMode.Delete Then
             sharcExecute("delete from " & p_TableName & " where " & IdField & " ='" & Replace(IdValue, "'", "''") & "'", enum_SharcExecType.Execute)
         End If
-        CContext.Items.Add("saved", "True")
+        Session.Contents("saved") = "True"
     End Sub
 
     Public Sub SaveGridControlsToTable(ByVal objControl As Object, ByVal p_TableName As String, Optional ByVal OperationGroup As String = "")
@@ -618,7 +619,7 @@ Public Class SHARC_Page
         Dim intCount As Short
         objObjectType = objControl.GetType.ToString
 
-        If Left(objObjectType, 30) = "WELMERIA.Web.ServerControls.SHARC" Or objObjectType = "System.Web.UI.WebControls.DataGridItem" Then
+        If Left(objObjectType, 33) = "WELMERIA.Web.ServerControls.SHARC" Or objObjectType = "System.Web.UI.WebControls.DataGridItem" Then
             arrCollection = objControl.GetType.GetMember("FieldName")
             If arrCollection.Length = 1 Then
 
@@ -655,7 +656,7 @@ Public Class SHARC_Page
                                         strFormFieldName = "0"
                                     End If
                             End Select
-                        Case "SHARCCalendar"
+                        Case "WELMERIA.Web.ServerControls.SHARCCalendar"
 
                             If objControl.SelectedDate Is Nothing Then
                                 strFormFieldName = "NULL"
@@ -718,9 +719,9 @@ Public Class SHARC_Page
         Dim objObjectType As String
         Dim totalfields As Short
         Dim strtranslationkey As String
-        If objControl.GetType.ToString = "SHARCWebTools.SHARCLabel" Or objControl.GetType.ToString = "SHARCWebTools.SHARCButton" Or objControl.GetType.ToString = "SHARCWebTools.SHARCDataGrid" Or objControl.GetType.ToString = "SHARCWebTools.SHARCLinkButton" Or objControl.GetType.ToString = "SHARCWebTools.SHARCLINK" Then
+        If objControl.GetType.ToString = "WELMERIA.Web.ServerControls.SHARCLabel" Or objControl.GetType.ToString = "WELMERIA.Web.ServerControls.SHARCButton" Or objControl.GetType.ToString = "WELMERIA.Web.ServerControls.SHARCDataGrid" Or objControl.GetType.ToString = "WELMERIA.Web.ServerControls.SHARCLinkButton" Or objControl.GetType.ToString = "WELMERIA.Web.ServerControls.SHARCLINK" Then
             objObjectType = objControl.GetType.ToString
-            If objObjectType = "SHARCWebTools.SHARCDataGrid" Then
+            If objObjectType = "WELMERIA.Web.ServerControls.SHARCDataGrid" Then
                 If Left(objControl.translationkey, 5) = "Grid:" Then
                     strtranslationkey = objControl.translationkey
                 Else
@@ -753,7 +754,7 @@ Public Class SHARC_Page
                     p_ObjCollection(totalfields).TranslationKey = strtranslationkey & ":EditCaption"
                     p_ObjCollection(totalfields).objReference = objControl
                 End If
-            ElseIf objObjectType = "SHARCWebTools.SHARCLabel" OrElse objObjectType = "SHARCWebTools.SHARCButton" OrElse objObjectType = "SHARCWebTools.SHARCLinkButton" OrElse objObjectType = "SHARCWebTools.SHARCLINK" Then
+            ElseIf objObjectType = "WELMERIA.Web.ServerControls.SHARCLabel" OrElse objObjectType = "WELMERIA.Web.ServerControls.SHARCButton" OrElse objObjectType = "WELMERIA.Web.ServerControls.SHARCLinkButton" OrElse objObjectType = "WELMERIA.Web.ServerControls.SHARCLINK" Then
                 strtranslationkey = objControl.translationkey
                 If strtranslationkey <> "" Then
                     strid = objControl.ID
@@ -1029,13 +1030,13 @@ Public Class SHARC_Page
         Dim drTranslationKeys() As DataRow
         Dim i As Short
         Dim objColReference As DataGrid
-        Dim ObjFieldsToTranslate(0) As shFieldonPage
+        Dim ObjFieldsToTranslate() As shFieldonPage
         If LangCode <> "" Then
             dsTranslationKeys = CContext.Cache("dsTranslationKeys")
             'Call the method that creates a collection of objects which should be translated by retrieving the object reference from their translationkeys
             BuildObjectsToTranslateCollection(Me, ObjFieldsToTranslate)
             'Loop through the collection of objects that needed to be translated
-            If Not ObjFieldsToTranslate Is Nothing And Not IsNothing(ObjFieldsToTranslate(0).objReference) Then
+            If Not ObjFieldsToTranslate Is Nothing AndAlso Not IsNothing(ObjFieldsToTranslate(0).objReference) Then
                 For i = 0 To ObjFieldsToTranslate.Length - 1
                     drTranslationKeys = dsTranslationKeys.Tables(0).Select("translationkey='" & Replace(ObjFieldsToTranslate(i).TranslationKey, "'", "''") & "'")
                     If drTranslationKeys.Length > 0 Then
@@ -1349,7 +1350,7 @@ Public Class SHARC_Page
 
         lstrJSCode = "<script language=JavaScript>"
         lstrJSCode += "window.open('" & p_URl & "',"
-        lstrJSCode += "location=1,status=1,scrollbars=1,width=100,height=100'"
+        lstrJSCode += "'_blank','location=1,status=1,scrollbars=1,width=100,height=100'"
         lstrJSCode += ");"
         lstrJSCode += "</script>"
         WriteClientScriptToBrowser("clientScript Reg", lstrJSCode)
@@ -1426,7 +1427,7 @@ Public Class SHARC_Page
     End Function
     'to focus a control
     Public Sub SetControlFocus(ByVal p_ElementId As String)
-        Page.ClientScript.RegisterStartupScript(Type.GetType("System"), _
+        Page.ClientScript.RegisterStartupScript(Me.GetType, _
                     "SetFocus", _
                     "<script language='javascript'>document.getElementById('" & _
                       p_ElementId & "').focus();</script>")
@@ -1468,7 +1469,7 @@ Public Class SHARC_Page
         objObjectType = objControl.GetType.ToString
 
 
-        If Left(objObjectType, 30) = "WELMERIA.Web.ServerControls.SHARC" Or objObjectType = "System.Web.UI.WebControls.DataGridItem" Then
+        If Left(objObjectType, 33) = "WELMERIA.Web.ServerControls.SHARC" Or objObjectType = "System.Web.UI.WebControls.DataGridItem" Then
             arrCollection = objControl.GetType.GetMember("FieldName")
             If arrCollection.Length = 1 Then
 
@@ -1534,7 +1535,7 @@ Public Class SHARC_Page
         Dim strColumnName As String
         Dim arrCollection As Array
         objObjectType = objControl.GetType.ToString
-        If Left(objObjectType, 30) = "WELMERIA.Web.ServerControls.SHARC" Or objObjectType = "System.Web.UI.WebControls.DataGridItem" Then
+        If Left(objObjectType, 33) = "WELMERIA.Web.ServerControls.SHARC" Or objObjectType = "System.Web.UI.WebControls.DataGridItem" Then
             arrCollection = objControl.GetType.GetMember("FieldName")
             If arrCollection.Length = 1 Then
 
@@ -1550,7 +1551,7 @@ Public Class SHARC_Page
                         objControl.enabled = bEnable
                     Case "WELMERIA.Web.ServerControls.SHARCCheckBox"
                         objControl.enabled = bEnable
-                    Case "SHARCCalendar"
+                    Case "WELMERIA.Web.ServerControls.SHARCCalendar"
                         objControl.enabled = bEnable
                     Case "WELMERIA.Web.ServerControls.SHARCTextBox"
                         objControl.enabled = bEnable
@@ -1575,7 +1576,7 @@ Public Class SHARC_Page
         Dim arrCollection As Array
         objObjectType = objControl.GetType.ToString
 
-        If Left(objObjectType, 30) = "WELMERIA.Web.ServerControls.SHARC" Or objObjectType = "System.Web.UI.WebControls.DataGridItem" Then
+        If Left(objObjectType, 33) = "WELMERIA.Web.ServerControls.SHARC" Or objObjectType = "System.Web.UI.WebControls.DataGridItem" Then
             arrCollection = objControl.GetType.GetMember("FieldName")
             If arrCollection.Length = 1 Then
 
@@ -1591,7 +1592,7 @@ Public Class SHARC_Page
                         objControl.enabled = False
                     Case "WELMERIA.Web.ServerControls.SHARCCheckBox"
                         objControl.enabled = False
-                    Case "SHARCCalendar"
+                    Case "WELMERIA.Web.ServerControls.SHARCCalendar"
                         objControl.enabled = False
                     Case "WELMERIA.Web.ServerControls.SHARCTextBox"
                         If objControl.textmode = TextBoxMode.MultiLine Then
@@ -1676,7 +1677,7 @@ Public Class SHARC_Page
         Dim arrCollection As Array
         Dim chkcurrentquery As String
         objObjectType = objControl.GetType.ToString
-        If Left(objObjectType, 30) = "WELMERIA.Web.ServerControls.SHARC" Or objObjectType = "System.Web.UI.WebControls.DataGridItem" Then
+        If Left(objObjectType, 33) = "WELMERIA.Web.ServerControls.SHARC" Or objObjectType = "System.Web.UI.WebControls.DataGridItem" Then
             arrCollection = objControl.GetType.GetMember("FieldName")
             If arrCollection.Length = 1 Then
                 'assign the form field name, datatype, its operation group and table to local variables

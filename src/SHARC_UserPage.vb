@@ -153,6 +153,7 @@ Public Class SHARC_UserPage
         Dim p_PageUrl As String
         Dim strTmpMode, strTmpDisplayMode As String
         p_PageUrl = Request.ServerVariables("PATH_INFO")
+        SecurityCheckAndRedirect()
 
         If InStr(p_PageUrl, "/sessiontransfer.aspx", CompareMethod.Text) = 0 And InStr(p_PageUrl, "/login.aspx", CompareMethod.Text) = 0 And InStr(Request.ServerVariables("PATH_INFO"), "/Solbevel/sessionExpired.aspx", CompareMethod.Text) = 0 Then
             If InStr(p_PageUrl, "/PendAppMail.aspx", CompareMethod.Text) = 0 Then
@@ -361,7 +362,7 @@ Public Class SHARC_UserPage
         Dim strupdate As String = ""
         Dim values As String = ""
         Dim strinsert As String = ""
-        Dim fldOnPage(0) As shFieldonPage
+        Dim fldOnPage(-1) As shFieldonPage
         IdField = UCase(IdField)
         If Mode = shPageMode.shPageMode_Insert Or Mode = shPageMode.shPageMode_Edit Then
             If Mode = shPageMode.shPageMode_Insert Then
@@ -429,7 +430,7 @@ Public Class SHARC_UserPage
         ElseIf Mode = shPageMode.shPageMode_Delete Then
             sharcExecute("delete from " & p_TableName & " where " & IdField & " =" & SqlNumber(IdValue))
         End If
-        CContext.Items.Add("saved", "True")
+        Session.Contents("saved") = "True"
 
 
     End Sub
@@ -441,7 +442,7 @@ Public Class SHARC_UserPage
         Dim strupdate As String = ""
         Dim values As String = ""
         Dim strinsert As String = ""
-        Dim fldOnPage(0) As shFieldonPage
+        Dim fldOnPage(-1) As shFieldonPage
 
         IdField = UCase(IdField)
         If Mode = shPageMode.shPageMode_Insert Or Mode = shPageMode.shPageMode_Edit Then
@@ -516,7 +517,7 @@ Public Class SHARC_UserPage
         ElseIf Mode = shPageMode.shPageMode_Delete Then
             sharcExecute("delete from " & p_TableName & " where " & IdField & " =" & SqlNumber(IdValue))
         End If
-        CContext.Items.Add("saved", "True")
+        Session.Contents("saved") = "True"
     End Sub
 
     Public Sub SaveGridControlsToTable(ByVal objControl As Object, ByVal p_TableName As String, Optional ByVal OperationGroup As String = "")
@@ -653,7 +654,7 @@ Public Class SHARC_UserPage
 
         ctrltype = objControl.GetType.ToString
 
-        If Left(ctrltype, 30) = "WELMERIA.Web.ServerControls.SHARC" Or ctrltype = "System.Web.UI.WebControls.DataGridItem" Then
+        If Left(ctrltype, 33) = "WELMERIA.Web.ServerControls.SHARC" Or ctrltype = "System.Web.UI.WebControls.DataGridItem" Then
 
             Dim mem As Array = objControl.GetType.GetMember("FieldName")
             If mem.Length = 1 Then
@@ -687,7 +688,7 @@ Public Class SHARC_UserPage
                                 End If
                         End Select
 
-                    ElseIf ctrltype1 = "SHARCCalendar" Then
+                    ElseIf ctrltype1 = "WELMERIA.Web.ServerControls.SHARCCalendar" Then
                         If objControl.SelectedDate Is Nothing Then
                             value = "NULL"
                         Else
@@ -750,14 +751,14 @@ Public Class SHARC_UserPage
 
         Dim length As Short
         Dim DisplayingKey As String
-        If objControl.GetType.ToString = "SHARCWebTools.SHARCLabel" Or _
-           objControl.GetType.ToString = "SHARCWebTools.SHARCButton" Or _
-           objControl.GetType.ToString = "SHARCWebTools.SHARCDataGrid" Or _
-           objControl.GetType.ToString = "SHARCWebTools.SHARCLinkButton" Or _
-           objControl.GetType.ToString = "SHARCWebTools.SHARCLINK" Then
+        If objControl.GetType.ToString = "WELMERIA.Web.ServerControls.SHARCLabel" Or _
+           objControl.GetType.ToString = "WELMERIA.Web.ServerControls.SHARCButton" Or _
+           objControl.GetType.ToString = "WELMERIA.Web.ServerControls.SHARCDataGrid" Or _
+           objControl.GetType.ToString = "WELMERIA.Web.ServerControls.SHARCLinkButton" Or _
+           objControl.GetType.ToString = "WELMERIA.Web.ServerControls.SHARCLINK" Then
 
             Select Case objControl.GetType.ToString
-                Case "SHARCWebTools.SHARCDataGrid"
+                Case "WELMERIA.Web.ServerControls.SHARCDataGrid"
                     If Left(objControl.translationkey, 5) = "Grid:" Then
                         DisplayingKey = objControl.translationkey
                     Else
@@ -790,7 +791,7 @@ Public Class SHARC_UserPage
                         p_ObjCollection(length).TranslationKey = DisplayingKey & ":EditCaption"
                         p_ObjCollection(length).objReference = objControl
                     End If
-                Case "SHARCWebTools.SHARCLabel", "SHARCWebTools.SHARCButton", "SHARCWebTools.SHARCLinkButton", "SHARCWebTools.SHARCLINK"
+                Case "WELMERIA.Web.ServerControls.SHARCLabel", "WELMERIA.Web.ServerControls.SHARCButton", "WELMERIA.Web.ServerControls.SHARCLinkButton", "WELMERIA.Web.ServerControls.SHARCLINK"
                     DisplayingKey = objControl.translationkey
                     If Not DisplayingKey = "" Then
                         ControlId = objControl.ID
@@ -828,7 +829,7 @@ Public Class SHARC_UserPage
     Protected Overridable Sub LoadDataToScreen_FromDatabase(ByVal p_Query As String, ByVal p_TableName As String, Optional ByVal p_DisableControlsAfterDataIsLoaded As Boolean = False)
         Dim cname As String = ""
         Dim strCriteria As Object
-        Dim fldOnPage(0) As shFieldonPage
+        Dim fldOnPage(-1) As shFieldonPage
         'Now to enter the data of the Delete or Modify Type Operation
         Dim dr As OleDb.OleDbDataReader
         Dim datatype As String
@@ -897,7 +898,7 @@ Public Class SHARC_UserPage
 
         Dim cname As String = ""
         Dim strCriteria As Object
-        Dim fldOnPage(0) As shFieldonPage
+        Dim fldOnPage(-1) As shFieldonPage
 
         'Now to enter the data of the Delete or Modify Type Operation
 
@@ -969,7 +970,7 @@ Public Class SHARC_UserPage
 
         Dim cname As String = ""
         Dim strCriteria As Object
-        Dim fldOnPage(0) As shFieldonPage
+        Dim fldOnPage(-1) As shFieldonPage
         'Now to enter the data of the Delete or Modify Type Operation
         Dim datatype As String
         Dim data As Object
@@ -1279,6 +1280,7 @@ Public Class SHARC_UserPage
 
             With objMailMessage
                 .To.Add(New System.Net.Mail.MailAddress(MailTo.Trim))
+                .From = New System.Net.Mail.MailAddress(MailFrom)
                 If Not Trim(MailCC) = "" Then .CC.Add(New System.Net.Mail.MailAddress(MailCC.Trim))
                 If Not Trim(MailBCC) = "" Then .Bcc.Add(New System.Net.Mail.MailAddress(MailBCC.Trim))
                 .Subject = MailSubject
@@ -1304,17 +1306,21 @@ Public Class SHARC_UserPage
                     Next
                 End If
 
+                Dim objSmtpClient As New System.Net.Mail.SmtpClient(strSMTPServer)
+                objSmtpClient.Credentials = New System.Net.NetworkCredential(strSMTPUser, strSMTPPassword)
+                objSmtpClient.Send(objMailMessage)
+
                 If p_strMessage = "" Then
                     p_strMessage = "Mail Succeeded"
                 End If
 
                 strcaptiontext = "<script language='javascript'>" & vbCrLf & "window.alert('" & EncodeJsString(p_strMessage) & "')" & vbCrLf & "</script>"
-                Me.Page.ClientScript.RegisterClientScriptBlock(Type.GetType("System"), "onload", strcaptiontext)
+                Me.Page.ClientScript.RegisterClientScriptBlock(Me.GetType, "onload", strcaptiontext)
                 Return True
             End With
         Catch
             strcaptiontext = "<script language='javascript'>" & vbCrLf & "window.alert('" & EncodeJsString(Err.Description.Replace("'", "")) & "')" & vbCrLf & "</script>"
-            Me.Page.ClientScript.RegisterClientScriptBlock(Type.GetType("System"), "onload", strcaptiontext)
+            Me.Page.ClientScript.RegisterClientScriptBlock(Me.GetType, "onload", strcaptiontext)
             Return False
         End Try
     End Function
@@ -1354,7 +1360,7 @@ Public Class SHARC_UserPage
         Dim strscript As String
         strscript = "<script language=JavaScript>"
         strscript = strscript & "window.open('" & EncodeJsString(p_URl) & "',"
-        strscript = strscript & "location=1,status=1,scrollbars=1,width=100,height=100'"
+        strscript = strscript & "'_blank','location=1,status=1,scrollbars=1,width=100,height=100'"
         strscript = strscript & ");"
         strscript = strscript & "</script>"
         WriteClientScriptToBrowser("clientScript", strscript)
@@ -1401,7 +1407,7 @@ Public Class SHARC_UserPage
     End Function
 
     Public Sub SetFocus(ByVal p_ElementId As String)
-        Me.Page.ClientScript.RegisterStartupScript(Type.GetType("System"), "SetFocus", "<script language='javascript'>document.getElementById('" & EncodeJsString(p_ElementId) & "').focus();</script>")
+        Me.Page.ClientScript.RegisterStartupScript(Me.GetType, "SetFocus", "<script language='javascript'>document.getElementById('" & EncodeJsString(p_ElementId) & "').focus();</script>")
     End Sub
 
 #End Region
