@@ -1,4 +1,4 @@
-<%@ Page Language="C#" Inherits="Example.Login" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="Example.Login" %>
 <html>
 <body>
   <form id="frmLogin" runat="server">

@@ -1,4 +1,4 @@
-<%@ Page Language="C#" Inherits="Example.UserEdit" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="Example.UserEdit" %>
 <%@ Register TagPrefix="sharc" Namespace="WELMERIA.Web.ServerControls" Assembly="WELMERIAWebLibraries" %>
 <html>
 <body>

@@ -1,4 +1,4 @@
-<%@ Page Language="C#" Inherits="Example.UserList" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="Example.UserList" %>
 <%@ Register TagPrefix="sharc" Namespace="WELMERIA.Web.ServerControls" Assembly="WELMERIAWebLibraries" %>
 <html>
 <body>
