@@ -222,7 +222,7 @@ Public Class SHARC_Page
     End Sub
 
     Private Sub Page_PreRender(ByVal sender As Object, ByVal e As EventArgs) Handles Me.PreRender
-        Dim totalfields(0) As shFieldonPage
+        Dim totalfields(-1) As shFieldonPage
         'if language is changed and the translation text is cleared from the cache.
         'previously the language is reset.
         If LCase(Request.QueryString("translation")) = "true" And Not DoNoTranslate Then
@@ -731,6 +731,7 @@ Public Class SHARC_Page
                     strid = objControl.ID
 
                     'the columns below are especially for datagrid for which the text property should be translated
+                    totalfields = If(p_ObjCollection Is Nothing, -1, p_ObjCollection.Length - 1)
                     For Each dgcolnames In objControl.columns
                         If dgcolnames.Visible = True And dgcolnames.HeaderText <> "" Then
                             If p_ObjCollection Is Nothing Then

@@ -213,7 +213,7 @@ Public Class SHARC_UserPage
 
     End Sub
     Private Sub Page_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.PreRender
-        Dim fldOnPage(0) As shFieldonPage
+        Dim fldOnPage(-1) As shFieldonPage
         If LCase(Request.QueryString("translation")) = "true" And DoNoTranslate = False Then
             BuildObjectsToTranslateCollection(Me, fldOnPage)
             Session.Contents("TranslationKeys") = fldOnPage
@@ -768,6 +768,7 @@ Public Class SHARC_UserPage
                     If DisplayingKey <> "" Then
                         ControlId = objControl.ID
                         Dim gridColumn As System.Web.UI.WebControls.DataGridColumn
+                        length = If(p_ObjCollection Is Nothing, -1, p_ObjCollection.Length - 1)
                         For Each gridColumn In objControl.columns
                             If gridColumn.Visible = True And gridColumn.HeaderText <> "" Then
                                 If p_ObjCollection Is Nothing Then

@@ -4,7 +4,7 @@
 <body>
   <form id="frmEntry" runat="server">
     <asp:TextBox ID="txt_db_s_UserName" runat="server" Text="kept" />
-    <asp:Literal ID="litOut" runat="server" />
+    <asp:Literal ID="litOut" runat="server" EnableViewState="false" />
     <sharc:SHARCLabel ID="lblName" runat="server" TranslationKey="UsersTitle" Text="untranslated" />
     <sharc:SHARCDropDownList ID="ddlFixed" runat="server" />
     <sharc:SHARCDropDownList ID="ddlQuery" runat="server" />
@@ -22,8 +22,9 @@
       <sharc:SHARCRadioButton ID="rdoMail" runat="server" FieldName="Email" filterGroupName="g5" />
     </asp:Panel>
     <asp:Panel ID="pnlGrid" runat="server">
-      <sharc:SHARCTextBox ID="txtKey" runat="server" FieldName="tablename" TableName="maxid" PrimaryKeyColumn="true" />
-      <sharc:SHARCTextBox ID="txtValue" runat="server" FieldName="maxid" TableName="maxid" DataType="sdtDecimal" />
+      <sharc:SHARCTextBox ID="txtKey" runat="server" FieldName="User_ID" TableName="[User]" DataType="sdtDecimal" PrimaryKeyColumn="true" />
+      <sharc:SHARCTextBox ID="txtValue" runat="server" FieldName="UserName" TableName="[User]" />
+      <sharc:SHARCTextBox ID="txtDate" runat="server" FieldName="BirthDate" TableName="[User]" DataType="sdtDate" />
     </asp:Panel>
     <input type="file" id="fileUp" runat="server" />
   </form>

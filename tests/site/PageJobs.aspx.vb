@@ -23,6 +23,8 @@ Public Class PageJobs
         Select Case Request("job")
             Case "start"
                 Out(conString, DataLayer.sharcCommandTimeout, Session("sharc_listing_itemsperpage"), CInt(Mode), IdValue, LastState, CultureInfo.CurrentUICulture.DateTimeFormat.ShortDatePattern)
+            Case "savekeys"
+                DoNoTranslate = False
             Case "keys"
                 Out(String.Join(",", CType(Session("TranslationKeys"), shFieldonPage()).Select(Function(f) f.TranslationKey)))
             Case "dropdowns"
@@ -35,7 +37,7 @@ Public Class PageJobs
             Case "gridsave"
                 Mode = shPageMode.Display
                 Try
-                    SaveGridControlsToTable(pnlGrid, "maxid")
+                    SaveGridControlsToTable(pnlGrid, "[User]")
                     Out(GIdentityValue)
                 Catch ex As Exception
                     Out("error", ex.Message)

@@ -1,0 +1,157 @@
+Imports System.IO
+Imports Xunit
+
+' SHARC_Page's jobs through the test-only page tests/site/PageJobs.aspx in the host.
+<Collection("host")>
+Public Class PageJobsTests
+    Private ReadOnly web As New Browser(8081)
+    Private Const Page As String = "PageJobs.aspx?SessionTransferRefNo=1&job="
+
+    <Fact>
+    Public Sub PageStartModeCultureAndUnload()
+        web.Open(Page & "start&mode=2&idvalue=7")
+        Dim seen() As String = web.Out().Split("|"c)
+        Assert.Contains("Initial Catalog=../../example/App_Data/example.db;Data Source=127.0.0.1;", seen(0))
+        Assert.Equal({"30", "10", "2", "7", "Closed", "dd/MM/yyyy"}, seen.Skip(1))
+        Assert.Contains("var mode=2;", web.Html)
+        web.Open(Page & "start")
+        Assert.Equal("1|", String.Join("|", web.Out().Split("|"c).Skip(3).Take(2)))
+    End Sub
+
+    <Fact>
+    Public Sub TranslationKeysAndDoNotTranslate()
+        web.Open(Page & "savekeys&translation=true")
+        web.Open(Page & "keys&Lang=FR")
+        Assert.Equal("UsersTitle,Grid::DeleteCaption,Grid::EditCaption", web.Out())
+        Assert.Contains("<span id=""lblName"">untranslated</span>", web.Html)
+    End Sub
+
+    <Fact>
+    Public Sub DropDownListsFromWordsQueryAndReader()
+        web.Open(Page & "dropdowns&id=1")
+        Assert.Contains("<select name=""ddlFixed"" id=""ddlFixed""><option value=""A"">Alpha</option><option selected=""selected"" value=""B"">Beta</option></select>", web.Tags())
+        Assert.Contains("<select name=""ddlQuery"" id=""ddlQuery""><option value=""""></option><option selected=""selected"" value=""1"">admin</option>", web.Tags())
+        Assert.Contains("<select name=""ddlReader"" id=""ddlReader""><option selected=""selected"" value=""A"">Picked</option>", web.Tags())
+    End Sub
+
+    <Fact>
+    Public Sub FillDataGridShowsTheBaseTable()
+        web.Open(Page & "fillgrid&table=[User]")
+        Assert.Contains("<td>1</td><td>admin</td>", web.Html)
+    End Sub
+
+    <Fact>
+    Public Sub SaveGridControlsUpdatesOrInserts()
+        web.Open(Page & "start")
+        web.Post(Page & "gridsave", "txtKey", "9999", "txtValue", "grid one", "txtDate", "12/25/2020")
+        Dim id As String = web.Out()
+        Assert.Equal("grid one|2020-12-25 00:00:00", Browser.Sql("select UserName, BirthDate from [User] where User_ID=" & id))
+        web.Post(Page & "gridsave", "txtKey", id, "txtValue", "grid two", "txtDate", "")
+        Assert.Equal(id, web.Out())
+        Assert.Equal("grid two|", Browser.Sql("select UserName, BirthDate from [User] where User_ID=" & id))
+        Browser.Sql("delete from [User] where User_ID=" & id)
+        web.Post(Page & "gridsave", "txtKey", "", "txtValue", "x")
+        Assert.StartsWith("error|", web.Out())
+    End Sub
+
+    <Fact>
+    Public Sub FilterGroupsJoinWithAndMembersWithOr()
+        web.Open(Page & "start")
+        web.Post(Page & "filter&text=ab", "txtUserName", "jo", "txtEmail", "x@y", "txtGroupId", "3", "chkActive", "on", "chkName", "on", "rdoMail", "rdoMail")
+        Dim groups As String() = web.Out().Split({" and "}, StringSplitOptions.None)
+        Assert.Equal({"([User].Active = 1)", "([User].GroupId = 3)", "([User].UserName like '%jo%' OR [User].Email like '%x@y%')", "(u.UserName like '%{1}%' OR {0}.Email like '%{1}%')"}, groups.OrderBy(Function(g) g))
+    End Sub
+
+    <Fact>
+    Public Sub AssociatedLabelsAndPresentationLayer()
+        web.Open(Page & "setbo&field=UserName")
+        Assert.Equal("Name of the user|False", web.Out())
+        web.Open(Page & "setbo&field=Active")
+        Assert.Equal("Is active|True", web.Out())
+        web.Open(Page & "enable")
+        Assert.Contains("name=""txtEmail"" disabled=""disabled""", web.Html)
+        web.Open(Page & "disable")
+        Assert.Contains("readonly=""ReadOnly"" name=""txtEmail""", web.Html)
+        Assert.Contains("name=""txtUserName"" disabled=""disabled""", web.Html)
+    End Sub
+
+    <Fact>
+    Public Sub LoadFromBusinessObjectAndClearQueryFields()
+        web.Open(Page & "object&mode=2")
+        Assert.Contains("value=""bo name"" name=""txtUserName""", web.Html)
+        Assert.Contains("value=""03/02/2001"" name=""txtBirthDate""", web.Html)
+        Assert.Contains("<input type=""text"" name=""txtGroupId""", web.Html)
+        Assert.Contains("checked=""checked""", web.Html)
+        web.Open(Page & "object&mode=2&load=plain")
+        Assert.Contains("value=""02/03/2001"" name=""txtBirthDate"" disabled=""disabled""", web.Html)
+        web.Open(Page & "query&mode=4")
+        Assert.Contains("<input type=""text"" name=""txt_db_s_UserName""", web.Html)
+    End Sub
+
+    <Fact>
+    Public Sub DuplicatesAndActivityLog()
+        web.Open(Page & "dup&id=9&name=admin")
+        Assert.Equal("1|0", web.Out())
+        web.Open(Page & "dup&id=1&name=admin")
+        Assert.Equal("0|0", web.Out())
+        web.Open(Page & "log")
+        Assert.Contains("|127.0.0.1||MenuScreenTabContentT|", Browser.Sql("select * from star_log_activity"))
+        Assert.Contains("5|127.0.0.1||MenuScreenTabContentU|", Browser.Sql("select * from Fin_Activity_Log"))
+        Assert.Contains("6|127.0.0.1||MSTCX|", Browser.Sql("select * from Fin_Activity_Log where Company_Id=9"))
+    End Sub
+
+    <Fact>
+    Public Sub ClientScripts()
+        web.Open(Page & "scripts")
+        Assert.Contains("<script language='javascript'>var a1=1;</script>", web.Html)
+        Assert.Contains("var a2=2;alert(""hello one"");", web.Html)
+        Assert.Contains("alert('bye');" & vbCr & "window.location.href = 'UserList.aspx';", web.Html)
+        Assert.Contains("document.getElementById('txtUserName').focus();", web.Html)
+        Assert.Contains("name=""txtGroupId"" id=""txtGroupId"" style=""display:none""", web.Html)
+        Assert.Equal("/Master.aspx|False", web.Out())
+        web.Open(Page & "popup")
+        Assert.Contains("window.open('Popup.aspx','_blank','location=1,status=1,scrollbars=1,width=100,height=100');", web.Html)
+        web.Open(Page & "scriptmanager")
+        Assert.Contains("alert(""hello two"");", web.Html)
+        Assert.Contains("<script language='javascript'>var a3=3;</script>", web.Html)
+        web.Open(Page & "transfer")
+        Assert.Equal("/SessionTransfer.aspx", web.Url)
+    End Sub
+
+    <Fact>
+    Public Sub MailWithAttachmentReachesTheServer()
+        web.Open(Page & "start")
+        web.PostFile(Page & "mail&to=t1@example.org", "attach", "C:\docs\note.txt", "attached text")
+        Assert.Equal("True", web.Out())
+        Assert.Contains("window.alert('Mail Succeeded')", web.Html)
+        Dim mails = Directory.GetFiles(Path.Combine(Browser.Root, "example/App_Data/mail/new")).Select(Function(f) File.ReadAllText(f))
+        Dim mail As String = mails.Single(Function(m) m.Contains("Subject t1@example.org"))
+        Assert.Contains("From: from@example.org", mail)
+        Assert.Contains("Cc: cc@example.org", mail)
+        Assert.Contains("text/html", mail)
+        Assert.Contains("note.txt", mail)
+    End Sub
+
+    <Fact>
+    Public Sub FileUploadAndDelivery()
+        web.Open(Page & "start")
+        web.PostFile(Page & "upload", "fileUp", "C:\docs\in.txt", "hello")
+        Assert.Equal("True|in.txt|text/plain|5|hello", web.Out())
+        web.Open(Page & "upload")
+        Assert.Equal("False|||0|", web.Out())
+        web.Open(Page & "deliver")
+        Assert.Equal("<?xml version=""1.0""?", web.Html)
+    End Sub
+
+    <Fact>
+    Public Sub ErrorLoggerAppendsLinesWithTheOffset()
+        Dim log As String = Path.Combine(Browser.Root, "tests/site/error.log")
+        Dim before As Integer = If(File.Exists(log), File.ReadAllLines(log).Length, 0)
+        web.Open(Page & "errorlog")
+        Dim lines As String() = File.ReadAllLines(log).Skip(before).ToArray()
+        Dim offset As Integer = TimeZoneInfo.Local.GetUtcOffset(Date.Now).Hours
+        Assert.Equal(2, lines.Length)
+        Assert.Matches(":: WELMERIA:Erroron: PAGEJOBS:\d+\.\d+\.\d+ @ \d+:\d+:\d+ \(GMT " & If(offset > 0, "\+", "") & offset & "\): Error Message :: first ::", lines(0))
+        Assert.EndsWith(":: inner ::", lines(1))
+    End Sub
+End Class
