@@ -43,9 +43,9 @@ Public Class SHARC_UserPage
         Public ComparisionSymbol As String
     End Structure
     Protected Mode As WELMERIA.Web.Structures.WELMERIAStructures.shPageMode
-    Dim BaseTableName As String
+    Protected BaseTableName As String
     Protected ModuleName As String
-    Dim IdField As String
+    Protected IdField As String
     Protected IdValue As String
     Protected DoNoTranslate As Boolean
     Protected CContext As HttpContext = HttpContext.Current

@@ -27,6 +27,60 @@ Public Class PageJobsTests
     End Sub
 
     <Fact>
+    Public Sub ConnectionStringByDatabaseModeKeptInTheSession()
+        web.Open(Page & "connection&staging=true")
+        Dim staging As String() = web.Out().Split("|"c)
+        Assert.Contains("Initial Catalog=../../example/App_Data/example.db;Data Source=127.0.0.1\SQLEXPRESS;", staging(0))
+        Assert.Equal(staging(0), staging(1))
+        web.Open(Page & "connection&staging=false")
+        Assert.Contains(";Data Source=127.0.0.1;Use Procedure", web.Out())
+        web.Open(Page & "connection&kept=abc")
+        Assert.Equal("abc|abc", web.Out())
+    End Sub
+
+    <Fact>
+    Public Sub NewSaveSavesTheDataSetInOneTransaction()
+        web.Open(Page & "newsave&doc=0&line=a")
+        Assert.Equal("1", web.Out())
+        Dim doc As String = Browser.Sql("select max(Document_Id) from FIN_CLIENT_DOCUMENT")
+        Assert.Equal("1|a", Browser.Sql("select DocumentDetail_Id, Description from fin_client_document_detail where Document_Id=" & doc))
+        web.Open(Page & "newsave&doc=" & doc & "&line=b")
+        web.Open(Page & "newsave&doc=" & doc & "&line=c&drop=1")
+        Assert.Equal("1", web.Out())
+        Assert.Equal("changed", Browser.Sql("select Description from FIN_CLIENT_DOCUMENT where Document_Id=" & doc))
+        Assert.Equal("2|b" & vbLf & "3|c", Browser.Sql("select DocumentDetail_Id, Description from fin_client_document_detail where Document_Id=" & doc & " order by 1"))
+        web.Open(Page & "newsave&doc=0&line=z&fail=1")
+        Assert.Equal("-1", web.Out())
+        Assert.Equal(doc, Browser.Sql("select max(Document_Id) from FIN_CLIENT_DOCUMENT"))
+        Assert.Equal("0", Browser.Sql("select count(*) from fin_client_document_detail where Description='z'"))
+    End Sub
+
+    <Fact>
+    Public Sub MultipleRowsSaveAndListings()
+        web.Open(Page & "start")
+        web.Post(Page & "multisave", "txtUserId", "", "txtUserName", "multi", "txtEmail", "m@x", "txtGroupId", "3", "txtBirthDate", "2/3/2004")
+        Dim id As String = Browser.Sql("select maxid from maxid where tablename='[User]'")
+        Assert.Equal("multi|m@x|3|2004-03-02 00:00:00|0", Browser.Sql("select UserName, Email, GroupId, BirthDate, Active from [User] where User_ID=" & id))
+        web.Open(Page & "start&mode=2&idvalue=" & id)
+        web.Post(Page & "multisave&mode=2&idvalue=" & id, "txtUserId", id, "txtUserName", "multi2", "txtGroupId", "", "chkActive", "on")
+        Assert.Equal("multi2||1", Browser.Sql("select UserName, GroupId, Active from [User] where User_ID=" & id))
+        web.Open("ListJobs.aspx?SessionTransferRefNo=1")
+        Assert.Contains("window.alert('Data Saved')", web.Html)
+        Assert.Contains("<td>admin</td>", web.Html)
+        web.Open(Page & "multisave&mode=3&idvalue=" & id)
+        Assert.Equal("0", Browser.Sql("select count(*) from [User] where User_ID=" & id))
+        web.Open("ListJobs.aspx?SessionTransferRefNo=1&job=query")
+        Assert.Contains("<td>admin@example.org</td>", web.Html)
+        Assert.Contains("window.alert('Data Saved')", web.Html)
+        web.Open("ListJobs.aspx?SessionTransferRefNo=1&job=dataset")
+        Assert.Contains("<td>Role</td>", web.Tags())
+        Assert.DoesNotContain("Data Saved", web.Html)
+        web.Open("NoConfirmEdit.aspx?SessionTransferRefNo=1&mode=2")
+        Assert.Contains("var mode=2;", web.Html)
+        Assert.DoesNotContain("deleteconfirm", web.Html)
+    End Sub
+
+    <Fact>
     Public Sub DropDownListsFromWordsQueryAndReader()
         web.Open(Page & "dropdowns&id=1")
         Assert.Contains("<select name=""ddlFixed"" id=""ddlFixed""><option value=""A"">Alpha</option><option selected=""selected"" value=""B"">Beta</option></select>", web.Tags())

@@ -11,6 +11,7 @@
     <sharc:SHARCDropDownList ID="ddlReader" runat="server" />
     <sharc:SHARCDataGrid ID="grdRows" runat="server" />
     <asp:Panel ID="pnlUser" runat="server">
+      <sharc:SHARCTextBox ID="txtUserId" runat="server" FieldName="USER_ID" TableName="[User]" DataType="sdtDecimal" />
       <sharc:SHARCLabel ID="lblUserName" runat="server" Text="Name of the user" />
       <sharc:SHARCTextBox ID="txtUserName" runat="server" FieldName="UserName" TableName="[User]" AssociatedLabel="lblUserName" filterGroupName="g1" />
       <sharc:SHARCTextBox ID="txtEmail" runat="server" FieldName="Email" TableName="[User]" TextMode="MultiLine" filterGroupName="g1" />
@@ -22,9 +23,9 @@
       <sharc:SHARCRadioButton ID="rdoMail" runat="server" FieldName="Email" filterGroupName="g5" />
     </asp:Panel>
     <asp:Panel ID="pnlGrid" runat="server">
-      <sharc:SHARCTextBox ID="txtKey" runat="server" FieldName="User_ID" TableName="[User]" DataType="sdtDecimal" PrimaryKeyColumn="true" />
-      <sharc:SHARCTextBox ID="txtValue" runat="server" FieldName="UserName" TableName="[User]" />
-      <sharc:SHARCTextBox ID="txtDate" runat="server" FieldName="BirthDate" TableName="[User]" DataType="sdtDate" />
+      <sharc:SHARCTextBox ID="txtKey" runat="server" OperationGroup="grid" FieldName="User_ID" TableName="[User]" DataType="sdtDecimal" PrimaryKeyColumn="true" />
+      <sharc:SHARCTextBox ID="txtValue" runat="server" OperationGroup="grid" FieldName="UserName" TableName="[User]" />
+      <sharc:SHARCTextBox ID="txtDate" runat="server" OperationGroup="grid" FieldName="BirthDate" TableName="[User]" DataType="sdtDate" />
     </asp:Panel>
     <input type="file" id="fileUp" runat="server" />
   </form>

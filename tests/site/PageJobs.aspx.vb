@@ -42,6 +42,28 @@ Public Class PageJobs
                 Catch ex As Exception
                     Out("error", ex.Message)
                 End Try
+            Case "multisave"
+                IdField = "User_ID"
+                SaveTable_MultipleRows("[User]")
+            Case "connection"
+                Session("DatabaseMode") = Request("staging")
+                Session("connectionstring") = Request("kept")
+                Out(New SHARC_Connection().BuildConnectionString(), Session("connectionstring"))
+                Session("DatabaseMode") = ""
+                Session("connectionstring") = conString
+            Case "newsave"
+                Dim ds As New DataSet
+                For Each table As String In {"FIN_CLIENT_DOCUMENT", "fin_client_document_detail"}
+                    Dim dt As DataTable = sharcExecute("select * from " & table & " where Document_Id=" & CInt(Request("doc")), enum_SharcExecType.ExecDataTable)
+                    dt.TableName = table
+                    ds.Tables.Add(dt)
+                Next
+                If ds.Tables(0).Rows.Count = 0 Then ds.Tables(0).Rows.Add(0, "new") Else ds.Tables(0).Rows(0)("Description") = "changed"
+                If Request("drop") <> "" Then ds.Tables(1).Rows(0).Delete()
+                ds.Tables(1).Rows.Add(0, 0, Request("line"))
+                If Request("fail") <> "" Then ds.Tables.Add("maxid").Columns.Add("tablename")
+                If Request("fail") <> "" Then ds.Tables("maxid").Rows.Add(DBNull.Value)
+                Out(New SHARC_NewSave().Save(ds))
             Case "filter"
                 Out(BuildWhereCondtionFromFilterForm(pnlUser, Request("text")).ToString)
             Case "setbo"
@@ -101,6 +123,7 @@ Public Class PageJobs
 End Class
 
 Public Class UserBO
+    Public Property dbUSER_ID As Integer = 5
     Public Property dbUserName As String
     Public Property dbEmail As String
     Public Property dbBirthDate As Date
