@@ -8,12 +8,13 @@ Imports System.Text.RegularExpressions
 Public Class Browser
     Public Shared ReadOnly Root As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../.."))
     Private ReadOnly client As HttpClient
+    Private ReadOnly cookies As New CookieContainer
     Public Url As String
     Public Html As String
 
     ' Port 8080 serves the example, 8081 the test-only pages of tests/site.
     Public Sub New(Optional ByVal port As Integer = 8080)
-        client = New HttpClient(New HttpClientHandler With {.CookieContainer = New CookieContainer}) With {.BaseAddress = New Uri("http://127.0.0.1:" & port & "/")}
+        client = New HttpClient(New HttpClientHandler With {.CookieContainer = cookies}) With {.BaseAddress = New Uri("http://127.0.0.1:" & port & "/")}
     End Sub
 
     Public Function Open(ByVal path As String) As String
@@ -28,6 +29,12 @@ Public Class Browser
         Next
         Return Take(client.PostAsync(path, New FormUrlEncodedContent(form)).Result)
     End Function
+
+    Public ReadOnly Property SessionId As String
+        Get
+            Return cookies.GetCookies(client.BaseAddress)("ASP.NET_SessionId").Value
+        End Get
+    End Property
 
     Private Function HiddenFields() As Dictionary(Of String, String)
         Dim form As New Dictionary(Of String, String)

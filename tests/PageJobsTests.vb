@@ -174,17 +174,29 @@ Public Class PageJobsTests
 
     <Fact>
     Public Sub MailWithAttachmentReachesTheServer()
+        Dim html As String = Guid.NewGuid().ToString("N") & "@example.org"
         web.Open(Page & "start")
-        web.PostFile(Page & "mail&to=t1@example.org", "attach", "C:\docs\note.txt", "attached text")
+        web.PostFile(Page & "mail&to=" & html, "attach", "C:\docs\note.txt", "attached text")
         Assert.Equal("True", web.Out())
         Assert.Contains("window.alert('Mail Succeeded')", web.Html)
-        Dim mails = Directory.GetFiles(Path.Combine(Browser.Root, "example/App_Data/mail/new")).Select(Function(f) File.ReadAllText(f))
-        Dim mail As String = mails.Single(Function(m) m.Contains("Subject t1@example.org"))
+        Dim mail As String = Received(html)
         Assert.Contains("From: from@example.org", mail)
         Assert.Contains("Cc: cc@example.org", mail)
-        Assert.Contains("text/html", mail)
-        Assert.Contains("note.txt", mail)
+        Assert.Contains("X-RcptTo: " & html & ", cc@example.org, bcc@example.org", mail)
+        Assert.Contains("content-type: text/html", mail)
+        Assert.Contains("name=note.txt", mail)
+        Assert.True(File.Exists(Path.Combine(Browser.Root, "tests/site/frb/mails", web.SessionId, "note.txt")))
+        Dim plain As String = Guid.NewGuid().ToString("N") & "@example.org"
+        web.Open(Page & "mail&plain=1&to=" & plain)
+        Assert.Contains("Content-Type: text/plain", Received(plain))
+        web.Open(Page & "mailfail")
+        Assert.Equal("False", web.Out())
+        Assert.Contains("window.alert('Message could not be sent.')", web.Html)
     End Sub
+
+    Friend Shared Function Received(ByVal address As String) As String
+        Return Directory.GetFiles(Path.Combine(Browser.Root, "example/App_Data/mail/new")).Select(Function(f) File.ReadAllText(f)).Single(Function(m) m.Contains("Subject " & address))
+    End Function
 
     <Fact>
     Public Sub FileUploadAndDelivery()

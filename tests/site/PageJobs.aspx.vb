@@ -1,4 +1,5 @@
 ' Test-only page: runs the SHARC_Page job that ?job= names and writes what it sees into litOut.
+Imports System.Configuration
 Imports System.Globalization
 Imports System.Web.UI.HtmlControls
 
@@ -103,7 +104,12 @@ Public Class PageJobs
             Case "transfer"
                 TransferSessionFromAspx2Asp("old.asp")
             Case "mail"
-                Out(Send_Mail_Welmeria("from@example.org", Request("to"), "cc@example.org", "bcc@example.org", "Subject " & Request("to"), "<b>Body</b>", False))
+                Out(Send_Mail_Welmeria("from@example.org", Request("to"), "cc@example.org", "bcc@example.org", "Subject " & Request("to"), "<b>Body</b>", Request("plain") <> ""))
+            Case "mailfail"
+                Dim server As String = ConfigurationManager.AppSettings("smtpserver")
+                ConfigurationManager.AppSettings.Set("smtpserver", "unreachable.invalid")
+                Out(Send_Mail_Welmeria("from@example.org", "to@example.org"))
+                ConfigurationManager.AppSettings.Set("smtpserver", server)
             Case "upload"
                 Dim upload As New SHARC_FileUpload
                 Dim data As Byte() = upload.GetByteArrayFromFileField(fileUp)
