@@ -11,6 +11,7 @@ Public Class Browser
     Private ReadOnly cookies As New CookieContainer
     Public Url As String
     Public Html As String
+    Public Headers As String
 
     ' Port 8080 serves the example, 8081 the test-only pages of tests/site.
     Public Sub New(Optional ByVal port As Integer = 8080)
@@ -59,6 +60,7 @@ Public Class Browser
     Private Function Take(ByVal response As HttpResponseMessage) As String
         Url = response.RequestMessage.RequestUri.AbsolutePath
         Html = response.Content.ReadAsStringAsync().Result
+        Headers = response.Content.Headers.ToString()
         Return Html
     End Function
 

@@ -16,6 +16,12 @@ Public Class PageJobsTests
         Assert.Contains("var mode=2;", web.Html)
         web.Open(Page & "start")
         Assert.Equal("1|", String.Join("|", web.Out().Split("|"c).Skip(3).Take(2)))
+        web.Open(Page & "dbmode&staging=true")
+        web.Open(Page & "start")
+        Assert.Contains(";Data Source=127.0.0.1\SQLEXPRESS;", web.Out())
+        web.Open(Page & "dbmode")
+        web.Open(Page & "start")
+        Assert.Contains(";Data Source=127.0.0.1;", web.Out())
     End Sub
 
     <Fact>
@@ -207,6 +213,8 @@ Public Class PageJobsTests
         Assert.Equal("False|||0|", web.Out())
         web.Open(Page & "deliver")
         Assert.Equal("<?xml version=""1.0""?", web.Html)
+        Assert.Contains("Content-Type: text/xml", web.Headers)
+        Assert.Contains("filename=config.xml", web.Headers)
     End Sub
 
     <Fact>

@@ -24,6 +24,9 @@ Public Class PageJobs
         Select Case Request("job")
             Case "start"
                 Out(conString, DataLayer.sharcCommandTimeout, Session("sharc_listing_itemsperpage"), CInt(Mode), IdValue, LastState, CultureInfo.CurrentUICulture.DateTimeFormat.ShortDatePattern)
+            Case "dbmode"
+                Session("DatabaseMode") = Request("staging")
+                Session("connectionstring") = ""
             Case "savekeys"
                 DoNoTranslate = False
             Case "keys"
