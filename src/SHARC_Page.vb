@@ -1308,7 +1308,7 @@ Public Class SHARC_Page
     ''' Scripts written without the script tags are registered with the tags added by the ClientScriptManager.
     ''' </summary>
     Protected Sub WriteClientScriptToBrowser(ByVal p_Key As String, ByVal p_Script As String)
-        If p_Script.Contains("javascript") Then
+        If p_Script.IndexOf("javascript", StringComparison.OrdinalIgnoreCase) >= 0 Then
             Page.ClientScript.RegisterClientScriptBlock(Me.GetType, p_Key, p_Script)
         Else
             Page.ClientScript.RegisterClientScriptBlock(Me.GetType, p_Key, p_Script, True)
@@ -1317,7 +1317,7 @@ Public Class SHARC_Page
     End Sub
 
     Protected Sub WriteClientScriptManagerToBrowser(ByVal p_Key As String, ByVal p_Script As String)
-        If p_Script.Contains("javascript") Then
+        If p_Script.IndexOf("javascript", StringComparison.OrdinalIgnoreCase) >= 0 Then
             ScriptManager.RegisterClientScriptBlock(Me, Me.GetType, p_Key, p_Script, False)
         Else
             ScriptManager.RegisterClientScriptBlock(Me, Me.GetType, p_Key, p_Script, True)

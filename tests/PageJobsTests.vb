@@ -162,15 +162,19 @@ Public Class PageJobsTests
 
     <Fact>
     Public Sub ClientScripts()
+        ' A script that carries its own tags, in any case, must not stand inside the //<![CDATA[ wrapper.
+        Const Wrapped As String = "(?s)CDATA\[(?:(?!</script>).)*<script language=JavaScript>"
         web.Open(Page & "scripts")
         Assert.Contains("<script language='javascript'>var a1=1;</script>", web.Html)
         Assert.Contains("var a2=2;alert(""hello one"");", web.Html)
         Assert.Contains("alert('bye');" & vbCr & "window.location.href = 'UserList.aspx';", web.Html)
+        Assert.DoesNotMatch(Wrapped, web.Html)
         Assert.Contains("document.getElementById('txtUserName').focus();", web.Html)
         Assert.Contains("name=""txtGroupId"" id=""txtGroupId"" style=""display:none""", web.Html)
         Assert.Equal("/Master.aspx|False", web.Out())
         web.Open(Page & "popup")
         Assert.Contains("window.open('Popup.aspx','_blank','location=1,status=1,scrollbars=1,width=100,height=100');", web.Html)
+        Assert.DoesNotMatch(Wrapped, web.Html)
         web.Open(Page & "scriptmanager")
         Assert.Contains("alert(""hello two"");", web.Html)
         Assert.Contains("<script language='javascript'>var a3=3;</script>", web.Html)
