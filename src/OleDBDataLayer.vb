@@ -177,7 +177,7 @@ Public Class OleDBDataLayer
             da = New OleDbDataAdapter(cmdExec)
             cb = New OleDbCommandBuilder(da)
 
-            da.Update(p_DataTable.GetChanges(DataRowState.Modified))
+            da.Update(p_DataTable.Select("", "", DataViewRowState.ModifiedCurrent))
 
         Catch oex As OleDbException
             Throw oex

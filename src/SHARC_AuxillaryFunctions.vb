@@ -229,6 +229,7 @@ Public Module SHARC_AuxillaryFunctions
         End If
         Dim intLen As Integer = sPageName.Length
         For i As Integer = 1 To CType(Trans_GETURLPATH_level, Integer)
+            If intLen <= 1 Then Exit For
             ' Starting at intLen - 1 skips a slash found on the previous pass. In the example, the
             ' first pass finds position 11 and the second finds position 5.
             intLen = InStrRev(sPageName, "/", intLen - 1)
@@ -494,10 +495,11 @@ Public Class SHARC_Page_Listing
     ''' Calls the page's DataBind, which binds every control on the page, not only the grid.
     ''' </summary>
     Protected Sub BindTableData(ByVal p_GrdListing As DataGrid, Optional ByVal p_Wherecondition As String = "", Optional ByVal p_EntireQuery As String = "")
+        If p_Wherecondition <> "" Then p_Wherecondition = " where " & p_Wherecondition
         If p_EntireQuery = "" Then
-            p_GrdListing.DataSource = sharcExecute(CurrentQuery, enum_SharcExecType.Datatable)
-        ElseIf p_Wherecondition = "" Then
-            p_GrdListing.DataSource = sharcExecute(p_EntireQuery, enum_SharcExecType.Datatable)
+            p_GrdListing.DataSource = sharcExecute(CurrentQuery & p_Wherecondition, enum_SharcExecType.Datatable)
+        Else
+            p_GrdListing.DataSource = sharcExecute(p_EntireQuery & p_Wherecondition, enum_SharcExecType.Datatable)
         End If
         DataBind()
     End Sub

@@ -10,10 +10,12 @@ Public Class SHARC_ErrorLogger
     End Sub
 
     Public Sub New(ByVal formname As String, ByVal message As String)
+        MyBase.New(message)
         LogError(formname, message)
     End Sub
 
     Public Sub New(ByVal formname As String, ByVal message As String, ByVal innerException As Exception)
+        MyBase.New(message, innerException)
         LogError(formname, message)
         If Not innerException Is Nothing Then
             LogError(formname, innerException.Message.ToString)

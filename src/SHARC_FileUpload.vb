@@ -18,7 +18,7 @@ Public Class SHARC_FileUpload
             .ContentType = Type
             If DownloadFileName <> "" Then
                 '' Make the browser display the save-as dialog, including a suggested filename.
-                Page.Response.AddHeader("content-disposition", "filename=" & DownloadFileName)
+                Page.Response.AddHeader("content-disposition", "attachment; filename=" & DownloadFileName)
             End If
 
             .OutputStream.Write(Data, 0, Length)
@@ -35,8 +35,8 @@ Public Class SHARC_FileUpload
             '' Get the length in bytes.
             Dim Length As Integer = FileField.PostedFile.ContentLength
 
-            '' Create a new array of that size (+1).
-            Data = New [Byte](Length) {}
+            '' Create a new array of that size.
+            Data = New [Byte](Length - 1) {}
 
             '' Get the uploaded file's contents.
             Dim FileStream As Stream = FileField.PostedFile.InputStream

@@ -42,6 +42,7 @@ Public Class SHARC_NewSave
         ' ----------------------------------------------------------------
 
         Try
+            modtTransaction = Nothing
             ' Open the Database Connection
             odbConn.Open()
 

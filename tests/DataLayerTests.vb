@@ -76,6 +76,10 @@ Public Class DataLayerTests
         dt.Rows.Add("d", 8)
         layer.sharcExecuteUpdateDataSet(dt)
         Assert.Equal("a=6;c=7", Dump(layer))
+        ' The sent rows are accepted, so a second call has nothing to send.
+        Assert.Equal(DataRowState.Unchanged, dt.Rows(0).RowState)
+        layer.sharcExecuteUpdateDataSet(dt)
+        Assert.Equal("a=6;c=7", Dump(layer))
     End Sub
 
     Private Shared Function Dump(ByVal layer As OleDBDataLayer) As String

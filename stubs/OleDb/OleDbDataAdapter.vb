@@ -29,6 +29,11 @@ Namespace Global.System.Data.OleDb
             Inner.SelectCommand = SelectCommand.ToSqlite()
             Return Inner.Update(p_DataTable)
         End Function
+
+        Public Function Update(ByVal p_Rows As DataRow()) As Integer
+            Inner.SelectCommand = SelectCommand.ToSqlite()
+            Return Inner.Update(p_Rows)
+        End Function
     End Class
 
     Public Class OleDbCommandBuilder

@@ -10,6 +10,11 @@ Public Class ListJobs
         Select Case Request("job")
             Case "query"
                 BindTableData(grdRows, "", "select Email from [User] where User_ID=1")
+            Case "where"
+                CurrentQuery = "select UserName from [User]"
+                BindTableData(grdRows, "User_ID<>1")
+            Case "querywhere"
+                BindTableData(grdRows, "User_ID=1", "select Email from [User]")
             Case "dataset"
                 BindTableData(grdRows, CType(sharcExecute("select Role from [User] where User_ID=1", enum_SharcExecType.Dataset), DataSet))
             Case Else
