@@ -66,7 +66,7 @@ Public Class SHARC_Page
         If shTranslationEnabled Then
             translationsql = "select * from sharc_translation where sourcepage='" & Replace(spath, "'", "''") & "'"
             ds = sharcExecute(translationsql, enum_SharcExecType.Dataset)
-            CContext.Cache("dsTranslationKeys") = ds
+            CContext.Items("dsTranslationKeys") = ds
         End If
 
         '-----------------FWK-14
@@ -293,7 +293,7 @@ Public Class SHARC_Page
         End If
 
         If SelectedText <> "" Then
-            objControl.SelectedItem.Text = SelectedText
+            objControl.SelectedIndex = objControl.Items.IndexOf(objControl.Items.FindByText(SelectedText))
         ElseIf SelectedValue <> "" Then
             objControl.SelectedValue = SelectedValue
         End If
@@ -542,7 +542,7 @@ Public Class SHARC_Page
 
 
         totalfields = Nothing
-        BuildColumnNameValueCollection(objControl, totalfields, p_TableName, Mode)
+        BuildColumnNameValueCollection(objControl, totalfields, p_TableName, Mode, OperationGroup)
         If totalfields Is Nothing Then
 
         Else
@@ -707,7 +707,7 @@ Public Class SHARC_Page
             Dim MyCollection As Object
             Do While objCollection.MoveNext
                 MyCollection = objCollection.Current
-                BuildColumnNameValueCollection(MyCollection, p_ObjCollection, p_TargetTableName, p_CollectionBuildMode)
+                BuildColumnNameValueCollection(MyCollection, p_ObjCollection, p_TargetTableName, p_CollectionBuildMode, p_OperationGroup)
             Loop
         End If
     End Sub
@@ -794,8 +794,7 @@ Public Class SHARC_Page
         Dim objCurrentReference As Object
         If Mode = shPageMode.Edit Or Mode = shPageMode.Delete Then
             dtrCurrentForm = sharcExecute(p_Query, enum_SharcExecType.FirstRowOfFirstTableInDataset)
-            dtrCurrentForm.Read()
-            BuildColumnNameValueCollection(Me.Page, totalfields, p_TableName, Mode)
+            If dtrCurrentForm.Read() Then BuildColumnNameValueCollection(Me.Page, totalfields, p_TableName, Mode)
             Dim NextFormField As Object
             For Each NextFormField In totalfields
                 If Not IsNothing(NextFormField.columnname) Then
@@ -968,7 +967,7 @@ Public Class SHARC_Page
                     objCurrentReference = MyField.objReference
                     objCurrentValue = CallByName(p_ObjBusinessClass, "db" & strCurrentForm, CallType.Get)
                     If strCurrentDataType = shDataType.sdtDate Then
-                        If IsDBNull(objCurrentValue) Or objCurrentValue Is Nothing Or objCurrentValue = Date.MinValue Then
+                        If IsDBNull(objCurrentValue) OrElse objCurrentValue Is Nothing OrElse objCurrentValue = Date.MinValue Then
                             objCurrentValue = ""
                         Else
                             DF = New System.Globalization.DateTimeFormatInfo
@@ -1032,8 +1031,8 @@ Public Class SHARC_Page
         Dim i As Short
         Dim objColReference As DataGrid
         Dim ObjFieldsToTranslate() As shFieldonPage
-        If LangCode <> "" Then
-            dsTranslationKeys = CContext.Cache("dsTranslationKeys")
+        If LangCode <> "" And shTranslationEnabled Then
+            dsTranslationKeys = CContext.Items("dsTranslationKeys")
             'Call the method that creates a collection of objects which should be translated by retrieving the object reference from their translationkeys
             BuildObjectsToTranslateCollection(Me, ObjFieldsToTranslate)
             'Loop through the collection of objects that needed to be translated
@@ -1264,7 +1263,7 @@ Public Class SHARC_Page
                         FileName = myFile.FileName
 
                         If FileName <> "" Then
-                            disFileName = FileName.Substring(FileName.LastIndexOf("\") + 1)
+                            disFileName = FileName.Substring(FileName.LastIndexOfAny(New Char() {"\"c, "/"c}) + 1)
                             myFile.SaveAs(Server.MapPath("/frb\mails\") & Session.SessionID & "\" & disFileName)
                             MyMail.Attachments.Add(New Attachment(Server.MapPath("/frb\mails\") & Session.SessionID & "\" & disFileName))
                         End If
@@ -1298,6 +1297,8 @@ Public Class SHARC_Page
             strJscript = "<script language='javascript'>" & vbCrLf & "window.alert('" & Err.Description.Replace("'", "") & "')" & vbCrLf & "</script>"
             Page.ClientScript.RegisterClientScriptBlock(Me.GetType, "onload", strJscript)
             Send_Mail_Welmeria = False
+        Finally
+            MyMail.Dispose()
         End Try
     End Function
 
@@ -1416,7 +1417,7 @@ Public Class SHARC_Page
             If paramsString.Length > 0 Then
                 paramsString += "&"
             End If
-            paramsString += HttpUtility.HtmlEncode(args(i)) + "=" + HttpUtility.HtmlEncode(args(i + 1))
+            paramsString += HttpUtility.UrlEncode(args(i)) + "=" + HttpUtility.UrlEncode(args(i + 1))
         Next
         Return baseUrl + "?" + paramsString
     End Function
@@ -1452,7 +1453,7 @@ Public Class SHARC_Page
     ''' <param name="p_url"></param>
     ''' <remarks></remarks>
     Public Sub TransferSessionFromAspx2Asp(ByVal p_url As String)
-        Response.Redirect("SessionTransfer.aspx?dir=2asp&url=" & p_url)
+        Response.Redirect("SessionTransfer.aspx?dir=2asp&url=" & HttpUtility.UrlEncode(p_url))
     End Sub
     Public Sub SetBO(ByVal objControl As Object, ByVal p_TargetTableName As String, ByVal p_Fieldname As String)
         Dim objCollection As IEnumerator

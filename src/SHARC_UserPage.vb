@@ -84,7 +84,7 @@ Public Class SHARC_UserPage
         If shTranslationEnabled Then
             strsql = "select * from sharc_translation where sourcepage='" & Replace(p_PageUrl, "'", "''") & "'"
             ds = sharcExecute(strsql, enum_SharcExecType.enm_executeglds)
-            CContext.Cache("dsTranslationKeys") = ds
+            CContext.Items("dsTranslationKeys") = ds
         End If
         If Session.Contents("sharc_listing_itemsperpage") = "" Then
             Session.Contents("sharc_listing_itemsperpage") = ConfigurationManager.AppSettings("listing_itemsperpage")
@@ -272,7 +272,7 @@ Public Class SHARC_UserPage
         End If
 
         If SelectedText <> "" Then
-            objControl.SelectedItem.Text = SelectedText
+            objControl.SelectedIndex = objControl.Items.IndexOf(objControl.Items.FindByText(SelectedText))
         ElseIf SelectedValue <> "" Then
             objControl.SelectedValue = SelectedValue
         End If
@@ -534,7 +534,7 @@ Public Class SHARC_UserPage
         Dim wherecondition As String = ""
 
         Dim collection() As shFieldonPage = Nothing
-        BuildColumnNameValueCollection(objControl, collection, p_TableName, Mode)
+        BuildColumnNameValueCollection(objControl, collection, p_TableName, Mode, OperationGroup)
 
         If collection Is Nothing Then 'Collection is Empty
             Exit Sub
@@ -740,7 +740,7 @@ Public Class SHARC_UserPage
             enumerator = objControl.controls.getenumerator
             While enumerator.MoveNext()
                 strChildControl = enumerator.Current
-                BuildColumnNameValueCollection(strChildControl, p_ObjCollection, p_TargetTableName, p_CollectionBuildMode)
+                BuildColumnNameValueCollection(strChildControl, p_ObjCollection, p_TargetTableName, p_CollectionBuildMode, p_OperationGroup)
             End While
         End If
     End Sub
@@ -841,8 +841,7 @@ Public Class SHARC_UserPage
 
         If Mode = shPageMode.shPageMode_Edit Or Mode = shPageMode.shPageMode_Delete Then
             dr = sharcExecute(p_Query, enum_SharcExecType.enm_executemultrowdr)
-            dr.Read()
-            BuildColumnNameValueCollection(Page, fldOnPage, p_TableName, Mode)
+            If dr.Read() Then BuildColumnNameValueCollection(Page, fldOnPage, p_TableName, Mode)
             For Each strCriteria In fldOnPage
                 cname = strCriteria.ColumnName
                 datatype = strCriteria.datatype
@@ -991,7 +990,7 @@ Public Class SHARC_UserPage
                 ObjReference = strCriteria.objReference
                 data = CallByName(p_ObjBusinessClass, "db" & cname, CallType.Get)
                 If datatype = shDataType.shDatatype_Date Then
-                    If IsDBNull(data) Or (data Is Nothing) Or data = System.DateTime.MinValue Then
+                    If IsDBNull(data) OrElse (data Is Nothing) OrElse data = System.DateTime.MinValue Then
                         data = ""
                     Else
                         Dim dtfi As New System.Globalization.DateTimeFormatInfo()
@@ -1055,14 +1054,14 @@ Public Class SHARC_UserPage
 
     Private Sub TranslateCurrentPage()
 
-        If LangCode <> "" Then
+        If LangCode <> "" And shTranslationEnabled Then
             Dim ds As DataSet
             Dim dr As DataRow()
             Dim objColumn As Object
             Dim objGrid As System.Web.UI.WebControls.DataGrid
             Dim fldOnPage(0) As shFieldonPage
 
-            ds = CContext.Cache("dsTranslationKeys")
+            ds = CContext.Items("dsTranslationKeys")
 
             'To translate collection of obj.."source language"
             BuildObjectsToTranslateCollection(Me, fldOnPage)
@@ -1300,7 +1299,7 @@ Public Class SHARC_UserPage
                         uploadedFile = Request.Files(iCount)
                         strFileName = uploadedFile.FileName
                         If Not strFileName = "" Then
-                            ServerFileName = strFileName.Substring(strFileName.LastIndexOf("\") + 1)
+                            ServerFileName = strFileName.Substring(strFileName.LastIndexOfAny(New Char() {"\"c, "/"c}) + 1)
                             uploadedFile.SaveAs(Server.MapPath("/frb\mails\") & Session.SessionID & "\" & ServerFileName)
                             .Attachments.Add(New System.Net.Mail.Attachment(Server.MapPath("/frb\mails\") & Session.SessionID & "\" & ServerFileName))
                         End If
@@ -1323,6 +1322,8 @@ Public Class SHARC_UserPage
             strcaptiontext = "<script language='javascript'>" & vbCrLf & "window.alert('" & EncodeJsString(Err.Description.Replace("'", "")) & "')" & vbCrLf & "</script>"
             Me.Page.ClientScript.RegisterClientScriptBlock(Me.GetType, "onload", strcaptiontext)
             Return False
+        Finally
+            objMailMessage.Dispose()
         End Try
     End Function
 
@@ -1430,7 +1431,7 @@ Public Class SHARC_UserPage
         Response.Cache.SetAllowResponseInBrowserHistory(False)
     End Sub
     Public Sub TransferSessionFromAspx2Asp(ByVal p_url As String)
-        Response.Redirect("SessionTransfer.aspx?dir=2asp&url=" & p_url)
+        Response.Redirect("SessionTransfer.aspx?dir=2asp&url=" & HttpUtility.UrlEncode(p_url))
     End Sub
 #End Region
     Public Overridable Sub RefreshControl(ByVal param As Object)

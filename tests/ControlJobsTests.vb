@@ -34,6 +34,8 @@ Public Class ControlJobsTests
         web.Open(Page & "start&mode=2&idvalue=" & id)
         web.Post(Page & "multi&mode=2&idvalue=" & id, "jobs$txtUserId", id, "jobs$txtUserName", "ctl two", "jobs$txtGroupId", "")
         Assert.Equal("ctl two||0", Browser.Sql("select UserName, GroupId, Active from [User] where User_ID=" & id))
+        web.Post(Page & "groupsave&mode=2&idvalue=" & id, "jobs$txtKey", id, "jobs$txtValue", "ctl grouped")
+        Assert.Equal("ctl grouped", Browser.Sql("select UserName from [User] where User_ID=" & id))
         web.Open(Page & "single&mode=3&idvalue=" & id)
         Assert.Equal("0", Browser.Sql("select count(*) from [User] where User_ID=" & id))
         web.Open(Page & "start")
@@ -48,7 +50,7 @@ Public Class ControlJobsTests
     Public Sub GridSaveUpdatesInsertsAndNeedsAKey()
         web.Post(Page & "gridsave&mode=4", "jobs$txtKey", "9001", "jobs$txtValue", "grid row")
         Assert.Equal("grid row", Browser.Sql("select UserName from [User] where User_ID=9001"))
-        web.Post(Page & "gridsave&mode=4", "jobs$txtKey", "9001", "jobs$txtValue", "grid row 2")
+        web.Post(Page & "gridsave", "jobs$txtKey", "9001", "jobs$txtValue", "grid row 2")
         Assert.Equal("grid row 2", Browser.Sql("select UserName from [User] where User_ID=9001"))
         Browser.Sql("delete from [User] where User_ID=9001")
         web.Post(Page & "gridsave&mode=4", "jobs$txtKey", "", "jobs$txtValue", "x")
@@ -60,6 +62,8 @@ Public Class ControlJobsTests
         web.Open(Page & "load&mode=2&idvalue=1")
         Assert.Contains("value=""admin"" name=""jobs$txtUserName"" id", web.Html)
         Assert.Contains("name=""jobs$chkActive"" checked=""checked""", web.Html)
+        web.Open(Page & "load&mode=2&idvalue=999999")
+        Assert.Contains("<input type=""text"" name=""jobs$txtUserName"" id=""jobs_txtUserName"" />", web.Html)
         web.Open(Page & "loaddelete&mode=3&idvalue=1")
         Assert.Contains("value=""admin"" name=""jobs$txtUserName"" disabled=""disabled""", web.Html)
         web.Open(Page & "object&mode=2")
@@ -67,6 +71,8 @@ Public Class ControlJobsTests
         Assert.Contains("value=""03/02/2001"" name=""jobs$txtBirthDate"" id", web.Html)
         web.Open(Page & "plain&mode=2")
         Assert.Contains("value=""02/03/2001"" name=""jobs$txtBirthDate"" disabled=""disabled""", web.Html)
+        web.Open(Page & "plain&mode=2&nodate=1")
+        Assert.Contains("<input type=""text"" name=""jobs$txtBirthDate"" disabled=""disabled""", web.Html)
     End Sub
 
     <Fact>
@@ -82,7 +88,7 @@ Public Class ControlJobsTests
         web.Open(Page & "dropdowns")
         Assert.Contains("<option value=""A"">Alpha</option><option selected=""selected"" value=""B"">Beta</option></select>", web.Tags())
         Assert.Contains("id=""jobs_ddlQuery""><option value=""1"">admin</option>", web.Tags())
-        Assert.Contains("id=""jobs_ddlReader""><option selected=""selected"" value=""Picked"">Picked</option><option value=""A"">admin</option>", web.Tags())
+        Assert.Contains("id=""jobs_ddlReader""><option value=""""></option><option selected=""selected"" value=""A"">admin</option>", web.Tags())
         web.Open(Page & "fillgrid")
         Assert.Contains("<td>admin</td>", web.Html)
     End Sub
@@ -96,6 +102,9 @@ Public Class ControlJobsTests
         Assert.Contains("<a id=""jobs_lnkTo"">Speichern</a>", web.Html)
         Assert.Contains(">Bearbeiten</a>", web.Html)
         Assert.Contains(">Loeschen</a>", web.Html)
+        web.Open(Page & "notranslation")
+        web.Open(Page & "fillgrid&Lang=DE")
+        Assert.Contains("<span id=""jobs_lblTitle"">untranslated</span>", web.Html)
     End Sub
 
     <Fact>
@@ -108,6 +117,8 @@ Public Class ControlJobsTests
         Assert.Contains("From: from@example.org", mail)
         Assert.Contains("plain body", mail)
         Assert.Contains("ctl.txt", mail)
+        web.PostFile(Page & "mail&to=" & address, "attach", "docs/ctl2.txt", "control file")
+        Assert.Equal("True", web.Out())
     End Sub
 
     <Fact>

@@ -27,6 +27,7 @@ Public Class HelperTests
         Assert.Equal("admin/users.aspx", GetformattedURLPATH("/app/admin/users.aspx?id=5"))
         Assert.Equal("admin/users.aspx", getTranslationSourcePage("/app/admin/users.aspx"))
         Assert.Equal("app/users.aspx", GetformattedURLPATH("/app/users.aspx"))
+        Assert.Equal("users.aspx", GetformattedURLPATH("/users.aspx"))
     End Sub
 
     <Fact>
@@ -65,6 +66,6 @@ Public Class HelperTests
         Assert.True(page.isNumeric("-12.5e3"))
         Assert.False(page.isNumeric("12,5"))
         Assert.Equal("O''Neil", page.ReplaceSingleQuotesToDouble("O'Neil"))
-        Assert.Equal("list.aspx?mode=2&name=a&lt;b", page.BuildUrlWithQueryString("list.aspx", "mode", "2", "name", "a<b"))
+        Assert.Equal("list.aspx?mode=2&name=a+b%26c%3dd", page.BuildUrlWithQueryString("list.aspx", "mode", "2", "name", "a b&c=d"))
     End Sub
 End Class

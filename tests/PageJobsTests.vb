@@ -70,6 +70,8 @@ Public Class PageJobsTests
         web.Open(Page & "start&mode=2&idvalue=" & id)
         web.Post(Page & "multisave&mode=2&idvalue=" & id, "txtUserId", id, "txtUserName", "multi2", "txtGroupId", "", "chkActive", "on")
         Assert.Equal("multi2||1", Browser.Sql("select UserName, GroupId, Active from [User] where User_ID=" & id))
+        web.Post(Page & "groupsave", "txtValue", "grouped", "txtDate", "1/2/2003")
+        Assert.Equal("grouped|2003-02-01 00:00:00", Browser.Sql("select UserName, BirthDate from [User] where User_ID=(select maxid from maxid where tablename='[User]')"))
         web.Open("ListJobs.aspx?SessionTransferRefNo=1")
         Assert.Contains("window.alert('Data Saved')", web.Html)
         Assert.Contains("<td>admin</td>", web.Html)
@@ -78,6 +80,11 @@ Public Class PageJobsTests
         web.Open("ListJobs.aspx?SessionTransferRefNo=1&job=query")
         Assert.Contains("<td>admin@example.org</td>", web.Html)
         Assert.Contains("window.alert('Data Saved')", web.Html)
+        web.Open("ListJobs.aspx?SessionTransferRefNo=1&job=where")
+        Assert.Contains("<td>UserName</td>", web.Tags())
+        Assert.DoesNotContain("<td>admin</td>", web.Html)
+        web.Open("ListJobs.aspx?SessionTransferRefNo=1&job=querywhere")
+        Assert.Contains("<td>admin@example.org</td>", web.Html)
         web.Open("ListJobs.aspx?SessionTransferRefNo=1&job=dataset")
         Assert.Contains("<td>Role</td>", web.Tags())
         Assert.DoesNotContain("Data Saved", web.Html)
@@ -91,7 +98,7 @@ Public Class PageJobsTests
         web.Open(Page & "dropdowns&id=1")
         Assert.Contains("<select name=""ddlFixed"" id=""ddlFixed""><option value=""A"">Alpha</option><option selected=""selected"" value=""B"">Beta</option></select>", web.Tags())
         Assert.Contains("<select name=""ddlQuery"" id=""ddlQuery""><option value=""""></option><option selected=""selected"" value=""1"">admin</option>", web.Tags())
-        Assert.Contains("<select name=""ddlReader"" id=""ddlReader""><option selected=""selected"" value=""A"">Picked</option>", web.Tags())
+        Assert.Contains("<select name=""ddlReader"" id=""ddlReader""><option value=""""></option><option selected=""selected"" value=""A"">admin</option>", web.Tags())
     End Sub
 
     <Fact>
@@ -144,6 +151,8 @@ Public Class PageJobsTests
         Assert.Contains("checked=""checked""", web.Html)
         web.Open(Page & "object&mode=2&load=plain")
         Assert.Contains("value=""02/03/2001"" name=""txtBirthDate"" disabled=""disabled""", web.Html)
+        web.Open(Page & "object&mode=2&load=plain&nodate=1")
+        Assert.Contains("<input type=""text"" name=""txtBirthDate"" disabled=""disabled""", web.Html)
         web.Open(Page & "query&mode=4")
         Assert.Contains("<input type=""text"" name=""txt_db_s_UserName""", web.Html)
     End Sub
@@ -196,6 +205,9 @@ Public Class PageJobsTests
         Assert.Contains("content-type: text/html", mail)
         Assert.Contains("name=note.txt", mail)
         Assert.True(File.Exists(Path.Combine(Browser.Root, "tests/site/frb/mails", web.SessionId, "note.txt")))
+        web.PostFile(Page & "mail&to=" & html, "attach", "docs/other.txt", "other text")
+        Assert.Equal("True", web.Out())
+        Assert.True(File.Exists(Path.Combine(Browser.Root, "tests/site/frb/mails", web.SessionId, "other.txt")))
         Dim plain As String = Guid.NewGuid().ToString("N") & "@example.org"
         web.Open(Page & "mail&plain=1&to=" & plain)
         Assert.Contains("Content-Type: text/plain", Received(plain))

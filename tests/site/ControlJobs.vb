@@ -25,16 +25,21 @@ Public Class ControlJobs
         BaseTableName = "[User]"
         ModuleName = "users"
         Dim bo As New UserBO With {.dbUserName = "bo name", .dbBirthDate = New Date(2001, 2, 3), .dbRole = "s", .dbActive = 1}
+        If Request("nodate") <> "" Then bo.dbBirthDate = DBNull.Value
         Select Case Request("job")
             Case "start"
-                Out(conString, shItemsPerPageInListing, CInt(Mode), IdValue, CInt(DisplayMode), Session("displaymode"), CType(CContext.Cache("dsTranslationKeys"), DataSet).Tables(0).Rows.Count)
+                Out(conString, shItemsPerPageInListing, CInt(Mode), IdValue, CInt(DisplayMode), Session("displaymode"), CType(CContext.Items("dsTranslationKeys"), DataSet).Tables(0).Rows.Count)
             Case "single"
                 SaveTable_SingleRow("[User]")
             Case "multi"
                 SaveTable_MultipleRows("[User]")
+            Case "groupsave"
+                SaveTable_SingleRow("[User]", "grid", pnlGrid)
+            Case "notranslation"
+                shTranslationEnabled = False
             Case "gridsave"
                 Try
-                    SaveGridControlsToTable(pnlGrid, "[User]")
+                    SaveGridControlsToTable(pnlGrid, "[User]", "grid")
                 Catch ex As Exception
                     Out("error", ex.Message)
                 End Try
@@ -54,7 +59,7 @@ Public Class ControlJobs
             Case "dropdowns"
                 PopulateDropDownList(ddlFixed, FixedSetOfWords:="A;Alpha;B;Beta", SelectedValue:="B")
                 PopulateDropDownList(ddlQuery, "select User_ID, UserName from [User] order by User_ID")
-                PopulateDropDownList(ddlReader, dr:=sharcExecute("select Role, UserName from [User] order by User_ID", enum_SharcExecType.ExecReader), SelectedText:="Picked")
+                PopulateDropDownList(ddlReader, dr:=sharcExecute("select Role, UserName from [User] order by User_ID", enum_SharcExecType.ExecReader), SelectedText:="admin")
             Case "fillgrid"
                 FillDataGrid(grdRows)
             Case "mail"

@@ -34,7 +34,7 @@ Public Class PageJobs
             Case "dropdowns"
                 PopulateDropDownList(ddlFixed, FixedSetOfWords:="A;Alpha;B;Beta", SelectedValue:="B")
                 PopulateDropDownList(ddlQuery, "select User_ID, UserName from [User] order by User_ID", SelectedValue:=Request("id"))
-                PopulateDropDownList(ddlReader, dr:=sharcExecute("select Role, UserName from [User] order by User_ID", enum_SharcExecType.ExecReader), FillBlankRow:=False, SelectedText:="Picked")
+                PopulateDropDownList(ddlReader, dr:=sharcExecute("select Role, UserName from [User] order by User_ID", enum_SharcExecType.ExecReader), SelectedText:="admin")
             Case "fillgrid"
                 BaseTableName = Request("table")
                 FillDataGrid(grdRows)
@@ -49,6 +49,9 @@ Public Class PageJobs
             Case "multisave"
                 IdField = "User_ID"
                 SaveTable_MultipleRows("[User]")
+            Case "groupsave"
+                IdField = "User_ID"
+                SaveTable_SingleRow("[User]", "grid", pnlGrid)
             Case "connection"
                 Session("DatabaseMode") = Request("staging")
                 Session("connectionstring") = Request("kept")
@@ -79,6 +82,7 @@ Public Class PageJobs
                 SetDisabledPresentationLayer(pnlUser, "[User]")
             Case "object"
                 Dim bo As New UserBO With {.dbUserName = "bo name", .dbBirthDate = New Date(2001, 2, 3), .dbGroupId = Long.MaxValue, .dbRole = "s", .dbActive = 1}
+                If Request("nodate") <> "" Then bo.dbBirthDate = DBNull.Value
                 If Request("load") = "plain" Then LoadDataToScreen(bo, "[User]", True, pnlUser) Else LoadDataToScreen_FromObject(bo, "[User]", False, pnlUser)
             Case "query"
                 LoadQuery()
@@ -135,7 +139,7 @@ Public Class UserBO
     Public Property dbUSER_ID As Integer = 5
     Public Property dbUserName As String
     Public Property dbEmail As String
-    Public Property dbBirthDate As Date
+    Public Property dbBirthDate As Object
     Public Property dbGroupId As Long
     Public Property dbRole As String
     Public Property dbActive As Integer
