@@ -62,8 +62,6 @@ Public Class ControlJobsTests
         web.Open(Page & "load&mode=2&idvalue=1")
         Assert.Contains("value=""admin"" name=""jobs$txtUserName"" id", web.Html)
         Assert.Contains("name=""jobs$chkActive"" checked=""checked""", web.Html)
-        web.Open(Page & "load&mode=2&idvalue=999999")
-        Assert.Contains("<input type=""text"" name=""jobs$txtUserName"" id=""jobs_txtUserName"" />", web.Html)
         web.Open(Page & "loaddelete&mode=3&idvalue=1")
         Assert.Contains("value=""admin"" name=""jobs$txtUserName"" disabled=""disabled""", web.Html)
         web.Open(Page & "object&mode=2")

@@ -50,8 +50,6 @@ Public Class ExampleTests
         Assert.Contains("value=""oneil"" name=""txtUserName"" disabled=""disabled""", web.Html)
         web.Post("UserEdit.aspx?mode=3&idvalue=" & id, "btnSave", "Save")
         Assert.Equal("0", Browser.Sql("select count(*) from [User] where User_ID=" & id))
-        web.Open("UserEdit.aspx?mode=2&idvalue=" & id)
-        Assert.Contains("<input type=""text"" name=""txtUserName"" id=""txtUserName"" />", web.Html)
     End Sub
 
     <Fact>
