@@ -19,7 +19,7 @@ Public Class SHARC_Connection
                 _SqlServer = ConfigurationManager.AppSettings.Item("SQLMACHINENAME_STAGING")
                 _SqlInstance = ConfigurationManager.AppSettings.Item("SQLINSTANCENAME_STAGING")
                 _SqlDb = ConfigurationManager.AppSettings.Item("SQLDATABASENAME_STAGING")
-                conString = "Provider=SQLOLEDB.1;Password=" & _SqlPWD & ";Persist Security Info=True;User ID=" & _SqlUser & ";Initial Catalog=" & _SqlDb & ";Data Source=" & _SqlServer & IIf(_SqlInstance <> "", "\" & _SqlInstance, "") & ";Use Procedure_u102 ?or Prepare=1;Auto Translate=True;Packet Size=4096;Workstation ID=" & _SqlServer & ";Use Encryption for Data=False;Tag with column collation when possible=False"
+                conString = "Provider=SQLOLEDB.1;Password=" & _SqlPWD & ";Persist Security Info=True;User ID=" & _SqlUser & ";Initial Catalog=" & _SqlDb & ";Data Source=" & _SqlServer & IIf(_SqlInstance <> "", "\" & _SqlInstance, "") & ";Use Procedure for Prepare=1;Auto Translate=True;Packet Size=4096;Workstation ID=" & _SqlServer & ";Use Encryption for Data=False;Tag with column collation when possible=False"
 
             Else
 
@@ -28,7 +28,7 @@ Public Class SHARC_Connection
                 _SqlServer = ConfigurationManager.AppSettings.Item("SQLMACHINENAME")
                 _SqlInstance = ConfigurationManager.AppSettings.Item("SQLINSTANCENAME")
                 _SqlDb = ConfigurationManager.AppSettings.Item("SQLDATABASENAME")
-                conString = "Provider=SQLOLEDB.1;Password=" & _SqlPWD & ";Persist Security Info=True;User ID=" & _SqlUser & ";Initial Catalog=" & _SqlDb & ";Data Source=" & _SqlServer & IIf(_SqlInstance <> "", "\" & _SqlInstance, "") & ";Use Procedure_u102 ?or Prepare=1;Auto Translate=True;Packet Size=4096;Workstation ID=" & _SqlServer & ";Use Encryption for Data=False;Tag with column collation when possible=False"
+                conString = "Provider=SQLOLEDB.1;Password=" & _SqlPWD & ";Persist Security Info=True;User ID=" & _SqlUser & ";Initial Catalog=" & _SqlDb & ";Data Source=" & _SqlServer & IIf(_SqlInstance <> "", "\" & _SqlInstance, "") & ";Use Procedure for Prepare=1;Auto Translate=True;Packet Size=4096;Workstation ID=" & _SqlServer & ";Use Encryption for Data=False;Tag with column collation when possible=False"
 
             End If
 

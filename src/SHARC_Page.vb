@@ -119,14 +119,14 @@ Public Class SHARC_Page
             dbmachine = ConfigurationManager.AppSettings("SQLMACHINENAME_STAGING")
             dbinstance = ConfigurationManager.AppSettings("SQLINSTANCENAME_STAGING")
             dbname = ConfigurationManager.AppSettings("SQLDATABASENAME_STAGING")
-            conString = "Provider=SQLOLEDB;Password=" & dbpassword & ";Persist Security Info=True;User ID=" & dbuserid & ";Initial Catalog=" & dbname & ";Data Source=" & dbmachine & IIf(dbinstance <> "", "\" & dbinstance, "") & ";Use Procedure_u102 ?or Prepare=1;Auto Translate=True;Packet Size=4096;Workstation ID=" & dbmachine & ";Use Encryption for Data=False;Tag with column collation when possible=False"
+            conString = "Provider=SQLOLEDB;Password=" & dbpassword & ";Persist Security Info=True;User ID=" & dbuserid & ";Initial Catalog=" & dbname & ";Data Source=" & dbmachine & IIf(dbinstance <> "", "\" & dbinstance, "") & ";Use Procedure for Prepare=1;Auto Translate=True;Packet Size=4096;Workstation ID=" & dbmachine & ";Use Encryption for Data=False;Tag with column collation when possible=False"
         Else
             dbuserid = ConfigurationManager.AppSettings("SQLUSERNAME")
             dbpassword = ConfigurationManager.AppSettings("SQLPASSWORD")
             dbmachine = ConfigurationManager.AppSettings("SQLMACHINENAME")
             dbinstance = ConfigurationManager.AppSettings("SQLINSTANCENAME")
             dbname = ConfigurationManager.AppSettings("SQLDATABASENAME")
-            conString = "Provider=SQLOLEDB;Password=" & dbpassword & ";Persist Security Info=True;User ID=" & dbuserid & ";Initial Catalog=" & dbname & ";Data Source=" & dbmachine & IIf(dbinstance <> "", "\" & dbinstance, "") & ";Use Procedure_u102 ?or Prepare=1;Auto Translate=True;Packet Size=4096;Workstation ID=" & dbmachine & ";Use Encryption for Data=False;Tag with column collation when possible=False"
+            conString = "Provider=SQLOLEDB;Password=" & dbpassword & ";Persist Security Info=True;User ID=" & dbuserid & ";Initial Catalog=" & dbname & ";Data Source=" & dbmachine & IIf(dbinstance <> "", "\" & dbinstance, "") & ";Use Procedure for Prepare=1;Auto Translate=True;Packet Size=4096;Workstation ID=" & dbmachine & ";Use Encryption for Data=False;Tag with column collation when possible=False"
         End If
         Return conString
     End Function

@@ -102,7 +102,7 @@ Public Class SHARC_UserPage
             strSQLInstanceName = ConfigurationManager.AppSettings("SQLINSTANCENAME_STAGING")
             strSQLDatabaseName = ConfigurationManager.AppSettings("SQLDATABASENAME_STAGING")
             strConstring = "Provider=SQLOLEDB.1;Password=" & strSQLPassword & ";Persist Security Info=True;User ID=" & strSQLUserName & ";Initial Catalog=" & strSQLDatabaseName & ";Data Source=" & strSQLMachineName & _
-                                                         IIf(strSQLInstanceName <> "", "\" & strSQLInstanceName, "") & ";Use Procedure_u102 ?or Prepare=1;Auto Translate=True;Packet Size=4096;Workstation ID=" & strSQLMachineName & _
+                                                         IIf(strSQLInstanceName <> "", "\" & strSQLInstanceName, "") & ";Use Procedure for Prepare=1;Auto Translate=True;Packet Size=4096;Workstation ID=" & strSQLMachineName & _
                                                          ";Use Encryption for Data=False;Tag with column collation when possible=False"
 
         Else
@@ -113,7 +113,7 @@ Public Class SHARC_UserPage
             strSQLInstanceName = ConfigurationManager.AppSettings("SQLINSTANCENAME")
             strSQLDatabaseName = ConfigurationManager.AppSettings("SQLDATABASENAME")
             strConstring = "Provider=SQLOLEDB.1;Password=" & strSQLPassword & ";Persist Security Info=True;User ID=" & strSQLUserName & ";Initial Catalog=" & strSQLDatabaseName & ";Data Source=" & strSQLMachineName & _
-                                                         IIf(strSQLInstanceName <> "", "\" & strSQLInstanceName, "") & ";Use Procedure_u102 ?or Prepare=1;Auto Translate=True;Packet Size=4096;Workstation ID=" & strSQLMachineName & _
+                                                         IIf(strSQLInstanceName <> "", "\" & strSQLInstanceName, "") & ";Use Procedure for Prepare=1;Auto Translate=True;Packet Size=4096;Workstation ID=" & strSQLMachineName & _
                                                          ";Use Encryption for Data=False;Tag with column collation when possible=False"
         End If
 

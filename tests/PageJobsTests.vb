@@ -39,7 +39,7 @@ Public Class PageJobsTests
         Assert.Contains("Initial Catalog=../../example/App_Data/example.db;Data Source=127.0.0.1\SQLEXPRESS;", staging(0))
         Assert.Equal(staging(0), staging(1))
         web.Open(Page & "connection&staging=false")
-        Assert.Contains(";Data Source=127.0.0.1;Use Procedure", web.Out())
+        Assert.Contains(";Data Source=127.0.0.1;Use Procedure for Prepare=1;", web.Out())
         web.Open(Page & "connection&kept=abc")
         Assert.Equal("abc|abc", web.Out())
     End Sub
