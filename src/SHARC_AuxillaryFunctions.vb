@@ -497,9 +497,9 @@ Public Class SHARC_Page_Listing
     Protected Sub BindTableData(ByVal p_GrdListing As DataGrid, Optional ByVal p_Wherecondition As String = "", Optional ByVal p_EntireQuery As String = "")
         If p_Wherecondition <> "" Then p_Wherecondition = " where " & p_Wherecondition
         If p_EntireQuery = "" Then
-            p_GrdListing.DataSource = sharcExecute(CurrentQuery & p_Wherecondition, enum_SharcExecType.Datatable)
+            p_GrdListing.DataSource = sharcExecute(CurrentQuery & p_Wherecondition, enum_SharcExecType.ExecDataTable)
         Else
-            p_GrdListing.DataSource = sharcExecute(p_EntireQuery & p_Wherecondition, enum_SharcExecType.Datatable)
+            p_GrdListing.DataSource = sharcExecute(p_EntireQuery & p_Wherecondition, enum_SharcExecType.ExecDataTable)
         End If
         DataBind()
     End Sub

@@ -65,7 +65,7 @@ Public Class SHARC_Page
 
         If shTranslationEnabled Then
             translationsql = "select * from sharc_translation where sourcepage='" & Replace(spath, "'", "''") & "'"
-            ds = sharcExecute(translationsql, enum_SharcExecType.Dataset)
+            ds = sharcExecute(translationsql, enum_SharcExecType.ExecDataSet)
             CContext.Items("dsTranslationKeys") = ds
         End If
 
@@ -205,7 +205,7 @@ Public Class SHARC_Page
             Case shPageMode.Edit, shPageMode.Delete
                 IdValue = Request.QueryString("idvalue")
         End Select
-        sharcExecute("set dateformat dmy", enum_SharcExecType.Execute)
+        sharcExecute("set dateformat dmy", enum_SharcExecType.ExecNonQuery)
 #End Region
         Me.Page.ClientScript.RegisterStartupScript(Me.GetType, "mode", "<script language='javascript'>" & vbCr & "var mode=" & Mode & ";" & vbCr & "</script>")
         strDoNotTranslate = ConfigurationManager.AppSettings("DoNotTranslate")
@@ -252,7 +252,7 @@ Public Class SHARC_Page
             Next i
         End If
         If strQuery <> "" Then
-            dr = sharcExecute(strQuery, enum_SharcExecType.FirstRowOfFirstTableInDataset)
+            dr = sharcExecute(strQuery, enum_SharcExecType.ExecReader)
             If FixedSetOfWords = "" Then
                 objControl.DataSource = dr
                 objControl.DataTextField = dr.GetName(1).ToString
@@ -299,7 +299,7 @@ Public Class SHARC_Page
         End If
     End Sub
 
-    Public Function sharcExecute(ByVal SQL_Statement As String, Optional ByVal type As enum_SharcExecType = enum_SharcExecType.Execute) As Object
+    Public Function sharcExecute(ByVal SQL_Statement As String, Optional ByVal type As enum_SharcExecType = enum_SharcExecType.ExecNonQuery) As Object
         Return (DataLayer.sharcExecute(SQL_Statement, type))
     End Function
 
@@ -308,15 +308,15 @@ Public Class SHARC_Page
         Dim sqlstring As String
 
 
-        maxid = sharcExecute("select maxid+1 from maxid where tablename='" & p_TableName & "'", enum_SharcExecType.FirstColumOfFirstRowInDataset)
+        maxid = sharcExecute("select maxid+1 from maxid where tablename='" & p_TableName & "'", enum_SharcExecType.ExecScalar)
 
         If maxid = 0 Then
             sqlstring = "insert into maxid(tablename,maxid) values ('" & p_TableName & "',1)"
-            sharcExecute(sqlstring, enum_SharcExecType.Execute)
+            sharcExecute(sqlstring, enum_SharcExecType.ExecNonQuery)
             maxid = 1
         Else
             sqlstring = "Update maxid set maxid=" & maxid & " where tablename ='" & p_TableName & "'"
-            sharcExecute(sqlstring, enum_SharcExecType.Execute)
+            sharcExecute(sqlstring, enum_SharcExecType.ExecNonQuery)
         End If
         Return (maxid)
     End Function
@@ -414,13 +414,13 @@ Public Class SHARC_Page
                 End If
             End If
             If strInsertSql <> "" Then
-                sharcExecute(strInsertSql, enum_SharcExecType.Execute)
+                sharcExecute(strInsertSql, enum_SharcExecType.ExecNonQuery)
             End If
             If strUpdateSql <> "" Then
-                sharcExecute(strUpdateSql, enum_SharcExecType.Execute)
+                sharcExecute(strUpdateSql, enum_SharcExecType.ExecNonQuery)
             End If
         ElseIf Mode = shPageMode.Delete Then
-            sharcExecute("delete from " & p_TableName & " where " & IdField & " ='" & Replace(IdValue, "'", "''") & "'", enum_SharcExecType.Execute)
+            sharcExecute("delete from " & p_TableName & " where " & IdField & " ='" & Replace(IdValue, "'", "''") & "'", enum_SharcExecType.ExecNonQuery)
         End If
         Session.Contents("saved") = "True"
     End Sub
@@ -514,13 +514,13 @@ Public Class SHARC_Page
                 End If
             End If
             If strInsertSql <> "" Then
-                sharcExecute(strInsertSql, enum_SharcExecType.Execute)
+                sharcExecute(strInsertSql, enum_SharcExecType.ExecNonQuery)
             End If
             If strUpdateSql <> "" Then
-                sharcExecute(strUpdateSql, enum_SharcExecType.Execute)
+                sharcExecute(strUpdateSql, enum_SharcExecType.ExecNonQuery)
             End If
         ElseIf Mode = shPageMode.Delete Then
-            sharcExecute("delete from " & p_TableName & " where " & IdField & " ='" & Replace(IdValue, "'", "''") & "'", enum_SharcExecType.Execute)
+            sharcExecute("delete from " & p_TableName & " where " & IdField & " ='" & Replace(IdValue, "'", "''") & "'", enum_SharcExecType.ExecNonQuery)
         End If
         Session.Contents("saved") = "True"
     End Sub
@@ -601,9 +601,9 @@ Public Class SHARC_Page
             End If
             If strUpdate_Inner <> "" Then
                 strUpdateSql = "Update " & p_TableName & " set " & Mid(strUpdate_Inner, 3) & " where " & strWhere_Inner
-                If sharcExecute(strUpdateSql, enum_SharcExecType.Execute) = 0 Then
-                    sharcExecute(strInsertSql, enum_SharcExecType.Execute)
-                    GIdentityValue = sharcExecute("select @@identity", enum_SharcExecType.FirstColumOfFirstRowInDataset)
+                If sharcExecute(strUpdateSql, enum_SharcExecType.ExecNonQuery) = 0 Then
+                    sharcExecute(strInsertSql, enum_SharcExecType.ExecNonQuery)
+                    GIdentityValue = sharcExecute("select @@identity", enum_SharcExecType.ExecScalar)
                 End If
             End If
         End If
@@ -793,7 +793,7 @@ Public Class SHARC_Page
         Dim strCurrentValue As String
         Dim objCurrentReference As Object
         If Mode = shPageMode.Edit Or Mode = shPageMode.Delete Then
-            dtrCurrentForm = sharcExecute(p_Query, enum_SharcExecType.FirstRowOfFirstTableInDataset)
+            dtrCurrentForm = sharcExecute(p_Query, enum_SharcExecType.ExecReader)
             If dtrCurrentForm.Read() Then BuildColumnNameValueCollection(Me.Page, totalfields, p_TableName, Mode)
             Dim NextFormField As Object
             For Each NextFormField In totalfields
@@ -1105,7 +1105,7 @@ Public Class SHARC_Page
             strCurrentPageFileName = SHARC_AuxillaryFunctions.getTranslationSourcePage(Request.ServerVariables("PATH_INFO"))
             Dim selectquery As String
             selectquery = "select value_" & LangCode & " from sharc_translation where sourcepage='" & strCurrentPageFileName & "' and lower(translationkey)=lower('" & "M:" & strTranslationQuery & "')"
-            strTranslatedText = sharcExecute(selectquery, enum_SharcExecType.FirstColumOfFirstRowInDataset)
+            strTranslatedText = sharcExecute(selectquery, enum_SharcExecType.ExecScalar)
 
             arrTranslationTerms = Split(strTranslatedText, "/")
             For i = 0 To arrTranslationTerms.Length - 1
@@ -1400,7 +1400,7 @@ Public Class SHARC_Page
     Public Function Duplicationcheck(ByVal strTablename As String, ByVal strPrimaryid As String, ByVal strPrimaryValue As String, ByVal strUniqueField As String, ByVal strFieldValue As String) As Integer
         Dim strDuplicateCheckSql As String
         strDuplicateCheckSql = " SELECT count(*) from " & strTablename & " where " & strPrimaryid & "<>" & strPrimaryValue & " and " & strUniqueField & "='" & Replace(strFieldValue, "'", "''") & "'"
-        Return (sharcExecute(strDuplicateCheckSql, enum_SharcExecType.FirstColumOfFirstRowInDataset))
+        Return (sharcExecute(strDuplicateCheckSql, enum_SharcExecType.ExecScalar))
     End Function
     ''' <summary>
     ''' Description of BuildURLWithQueryString
@@ -1425,7 +1425,7 @@ Public Class SHARC_Page
         'Code to be used incase of Company_Master_info table
         Dim strDuplicateCheckSql As String
         strDuplicateCheckSql = " SELECT count(*) from " & strTablename & " where " & strPrimaryid & "<>" & strPrimaryValue & " and " & strUniqueField & "='" & Replace(strFieldValue, "'", "''") & "' and GroupId=" & strGroupId
-        Return (sharcExecute(strDuplicateCheckSql, enum_SharcExecType.FirstColumOfFirstRowInDataset))
+        Return (sharcExecute(strDuplicateCheckSql, enum_SharcExecType.ExecScalar))
     End Function
     'to focus a control
     Public Sub SetControlFocus(ByVal p_ElementId As String)
@@ -1436,7 +1436,7 @@ Public Class SHARC_Page
     End Sub
     Protected Overridable Sub FillDataGrid(ByVal dgrGrid As DataGrid)
         Dim dsdata As DataSet
-        dsdata = sharcExecute("Select top 10 * From " & BaseTableName, enum_SharcExecType.Dataset)
+        dsdata = sharcExecute("Select top 10 * From " & BaseTableName, enum_SharcExecType.ExecDataSet)
         dgrGrid.DataSource = dsdata.Tables(0).DefaultView
         dgrGrid.DataBind()
     End Sub
@@ -1633,7 +1633,7 @@ Public Class SHARC_Page
         Else
             strQuery = String.Format("INSERT INTO {5} (userId,Ip,url,logdetail,os) VALUES({0},'{1}','{2}','{3}','{4}')", p_UserId, Replace(strIp, "'", "''"), Replace(strUrl, "'", "''"), Replace(strLogDetail, "'", "''"), Replace(strUserAgent, "'", "''"), p_LogTableName)
         End If
-        DataLayer.sharcExecute(strQuery, enum_SharcExecType.Execute)
+        DataLayer.sharcExecute(strQuery, enum_SharcExecType.ExecNonQuery)
     End Sub
 
     Public Sub LogActivityToDBWithCompanyId(ByVal p_MenuName As String, ByVal p_ScreenName As String, ByVal p_TabName As String, ByVal p_Content As String, ByVal p_Type As String, ByVal p_UserId As Long, ByVal p_CompanyId As Long)
@@ -1652,7 +1652,7 @@ Public Class SHARC_Page
         Else
             strQuery = String.Format("insert into Fin_Activity_Log(userId,Ip,url,logdetail,os, Company_Id) values({0},'{1}','{2}','{3}','{4}',{5})", p_UserId, Replace(strIp, "'", "''"), Replace(strUrl, "'", "''"), Replace(strLogDetail, "'", "''"), Replace(strUserAgent, "'", "''"), p_CompanyId)
         End If
-        DataLayer.sharcExecute(strQuery, enum_SharcExecType.Execute)
+        DataLayer.sharcExecute(strQuery, enum_SharcExecType.ExecNonQuery)
     End Sub
 
     Public Function BuildWhereCondtionFromFilterForm(ByVal frmControl As Object, ByVal p_FilterText As String) As StringBuilder

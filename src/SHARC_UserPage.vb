@@ -83,7 +83,7 @@ Public Class SHARC_UserPage
 
         If shTranslationEnabled Then
             strsql = "select * from sharc_translation where sourcepage='" & Replace(p_PageUrl, "'", "''") & "'"
-            ds = sharcExecute(strsql, enum_SharcExecType.enm_executeglds)
+            ds = sharcExecute(strsql, enum_SharcExecType.ExecDataSet)
             CContext.Items("dsTranslationKeys") = ds
         End If
         If Session.Contents("sharc_listing_itemsperpage") = "" Then
@@ -240,7 +240,7 @@ Public Class SHARC_UserPage
 
 
         If strQuery <> "" Then
-            dr = sharcExecute(strQuery, enum_SharcExecType.enm_executemultrowdr)
+            dr = sharcExecute(strQuery, enum_SharcExecType.ExecReader)
             If FixedSetOfWords = "" Then
                 objControl.DataSource = dr
                 objControl.DataTextField = dr.GetName(1).ToString
@@ -278,7 +278,7 @@ Public Class SHARC_UserPage
         End If
 
     End Sub
-    Public Function sharcExecute(ByVal SQL_Statement As String, Optional ByVal type As enum_SharcExecType = enum_SharcExecType.enm_executegldt)
+    Public Function sharcExecute(ByVal SQL_Statement As String, Optional ByVal type As enum_SharcExecType = enum_SharcExecType.ExecNonQuery)
         Return DataLayer.sharcExecute(SQL_Statement, type)
     End Function
 
@@ -292,7 +292,7 @@ Public Class SHARC_UserPage
     Private Function get_next_id(ByVal p_TableName As String) As String
         Dim maxid As String
         Dim str_Statement As String
-        maxid = sharcExecute("select maxid+1 from maxid where tablename='" & p_TableName & "'", enum_SharcExecType.enm_executesingleval)
+        maxid = sharcExecute("select maxid+1 from maxid where tablename='" & p_TableName & "'", enum_SharcExecType.ExecScalar)
         If maxid = 0 Then
             str_Statement = "insert into maxid(tablename,maxid) values ('" & p_TableName & "',1)"
             sharcExecute(str_Statement)
@@ -636,7 +636,7 @@ Public Class SHARC_UserPage
         str = str & " ON PT.TABLE_NAME = PK.TABLE_NAME "
 
         str = str & " where PK.TABLE_NAME='" & p_TableName & "'"
-        dr = sharcExecute(str, enum_SharcExecType.enm_executemultrowdr)
+        dr = sharcExecute(str, enum_SharcExecType.ExecReader)
         While dr.Read()
 
         End While
@@ -840,7 +840,7 @@ Public Class SHARC_UserPage
 
 
         If Mode = shPageMode.shPageMode_Edit Or Mode = shPageMode.shPageMode_Delete Then
-            dr = sharcExecute(p_Query, enum_SharcExecType.enm_executemultrowdr)
+            dr = sharcExecute(p_Query, enum_SharcExecType.ExecReader)
             If dr.Read() Then BuildColumnNameValueCollection(Page, fldOnPage, p_TableName, Mode)
             For Each strCriteria In fldOnPage
                 cname = strCriteria.ColumnName
@@ -1141,7 +1141,7 @@ Public Class SHARC_UserPage
 
             sourcepage = getTranslationSourcePage(Request.ServerVariables("PATH_INFO"))
             strquery = "select value_" & LangCode & " from sharc_translation where sourcepage='" & Replace(sourcepage, "'", "''") & "' and lower(translationkey)=lower('M:" & strkeyvalue & "')"
-            strval = sharcExecute(strquery, enum_SharcExecType.enm_executesingleval)
+            strval = sharcExecute(strquery, enum_SharcExecType.ExecScalar)
             strvalue = Split(strval, "/")
             For i = 0 To strvalue.Length - 1
                 If LCase(p_RequiredKey) = LCase(strkeytagname(i)) Then
@@ -1400,12 +1400,12 @@ Public Class SHARC_UserPage
     Public Function Duplicationcheck(ByVal strTablename As String, ByVal strPrimaryid As String, ByVal strPrimaryValue As String, ByVal strUniqueField As String, ByVal strFieldValue As String) As Integer
         Dim strSQL As String
         strSQL = " SELECT count(*) from " & strTablename & " where " & strPrimaryid & "<>" & SqlNumber(strPrimaryValue) & " and " & strUniqueField & "='" & Replace(strFieldValue, "'", "''") & "'"
-        Return (sharcExecute(strSQL, enum_SharcExecType.enm_executesingleval))
+        Return (sharcExecute(strSQL, enum_SharcExecType.ExecScalar))
     End Function
     Public Function DuplicationcheckCompany(ByVal strTablename As String, ByVal strPrimaryid As String, ByVal strPrimaryValue As String, ByVal strUniqueField As String, ByVal strFieldValue As String, ByVal strGroupId As String) As Integer
         Dim strSQL As String
         strSQL = " SELECT count(*) from " & strTablename & " where " & strPrimaryid & "<>" & SqlNumber(strPrimaryValue) & " and " & strUniqueField & "='" & Replace(strFieldValue, "'", "''") & "' and GroupId=" & SqlNumber(strGroupId)
-        Return (sharcExecute(strSQL, enum_SharcExecType.enm_executesingleval))
+        Return (sharcExecute(strSQL, enum_SharcExecType.ExecScalar))
     End Function
 
     Public Sub SetFocus(ByVal p_ElementId As String)
@@ -1418,7 +1418,7 @@ Public Class SHARC_UserPage
     Protected Overridable Sub FillDataGrid(ByVal dgrGrid As System.Web.UI.WebControls.DataGrid)
         ''Use this sub to populate DataGrid. This rather concrete function could not be included in the Deafult Parent User control.
         Dim ds As DataSet
-        ds = sharcExecute("Select top 10 * From " & BaseTableName, enum_SharcExecType.enm_executeglds)
+        ds = sharcExecute("Select top 10 * From " & BaseTableName, enum_SharcExecType.ExecDataSet)
         dgrGrid.DataSource = ds.Tables(0).DefaultView
         dgrGrid.DataBind()
     End Sub

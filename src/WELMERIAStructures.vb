@@ -2,19 +2,10 @@ Namespace Global.WELMERIA.Web.Structures
     Public Class WELMERIAStructures
         Public Enum enum_SharcExecType
             ExecNonQuery = 0
-            Execute = 0
-            enm_executegldt = 0
             ExecReader = 1
-            FirstRowOfFirstTableInDataset = 1
-            enm_executemultrowdr = 1
             ExecScalar = 2
-            FirstColumOfFirstRowInDataset = 2
-            enm_executesingleval = 2
             ExecDataSet = 3
-            Dataset = 3
-            enm_executeglds = 3
             ExecDataTable = 4
-            Datatable = 4
             ExecDataRow = 5
         End Enum
 

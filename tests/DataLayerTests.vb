@@ -21,7 +21,7 @@ Public Class DataLayerTests
         Dim layer = OpenNewDatabase()
         layer.sharcCommandTimeout = 5
         Assert.Equal(-1, layer.sharcExecute("set dateformat dmy"))
-        Assert.Equal(1, layer.sharcExecute("insert into [User](User_ID,UserName,BirthDate) values (1,'ana','25/12/2020')", enum_SharcExecType.Execute))
+        Assert.Equal(1, layer.sharcExecute("insert into [User](User_ID,UserName,BirthDate) values (1,'ana','25/12/2020')", enum_SharcExecType.ExecNonQuery))
         layer.sharcExecute("insert into [User](User_ID,UserName) values (2,'rui')")
         Dim reader = layer.sharcExecute("select UserName, BirthDate from [User] order by User_ID", enum_SharcExecType.ExecReader)
         Assert.True(reader.Read())

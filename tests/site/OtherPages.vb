@@ -16,7 +16,7 @@ Public Class ListJobs
             Case "querywhere"
                 BindTableData(grdRows, "User_ID=1", "select Email from [User]")
             Case "dataset"
-                BindTableData(grdRows, CType(sharcExecute("select Role from [User] where User_ID=1", enum_SharcExecType.Dataset), DataSet))
+                BindTableData(grdRows, CType(sharcExecute("select Role from [User] where User_ID=1", enum_SharcExecType.ExecDataSet), DataSet))
             Case Else
                 BindTableData(grdRows)
         End Select
