@@ -10,7 +10,7 @@ Public Class UserEdit
         MakeServerControlHidden(txtUserId)
         If Not IsPostBack Then
             PopulateDropDownList(ddlRole, FixedSetOfWords:="A;Administrator;S;SurveyAdministrator;C;Contestor")
-            If Mode = shPageMode.Delete Then
+            If Mode = shPageMode.shPageMode_Delete Then
                 LoadDelete_SingleTable("select * from [User] where User_ID=" & CInt(IdValue), TableName_Users)
             Else
                 LoadDataToScreen_FromDatabase("select * from [User] where User_ID=" & CInt(IdValue), TableName_Users)

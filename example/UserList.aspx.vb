@@ -10,7 +10,7 @@ Public Class UserList
     End Sub
 
     Protected Sub grdUsers_ItemCommand(ByVal source As Object, ByVal e As DataGridCommandEventArgs)
-        Dim mode As shPageMode = If(e.CommandName = "Delete", shPageMode.Delete, shPageMode.Edit)
+        Dim mode As shPageMode = If(e.CommandName = "Delete", shPageMode.shPageMode_Delete, shPageMode.shPageMode_Edit)
         Response.Redirect(BuildUrlWithQueryString("UserEdit.aspx", "mode", CInt(mode).ToString, "idvalue", grdUsers.DataKeys(e.Item.ItemIndex).ToString))
     End Sub
 

@@ -451,7 +451,7 @@ Public Class SHARC_Page_Edit
     ''' Handles Load in addition to any handler in SHARC_Page.
     ''' </summary>
     Private Sub Page_Load1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        If Mode = shPageMode.shModeEdit Then
+        If Mode = shPageMode.shPageMode_Edit Then
             If _DeleteConfirmation Then
                 ' A startup script is emitted at the end of the form, so frmEntry.btnSave already
                 ' exists when the handler is attached. The page must have a form named frmEntry

@@ -195,14 +195,14 @@ Public Class SHARC_Page
         QueryStringMode = Request.QueryString("mode")
 
         If QueryStringMode = "" Then
-            Mode = shPageMode.Append
+            Mode = shPageMode.shPageMode_Insert
         Else
             Mode = CInt(Request.QueryString("mode"))
         End If
 
         txtmode.Text = Mode
         Select Case Mode
-            Case shPageMode.Edit, shPageMode.Delete
+            Case shPageMode.shPageMode_Edit, shPageMode.shPageMode_Delete
                 IdValue = Request.QueryString("idvalue")
         End Select
         sharcExecute("set dateformat dmy", enum_SharcExecType.ExecNonQuery)
@@ -350,8 +350,8 @@ Public Class SHARC_Page
         Dim strUpdate_Inner As String = ""
 
         IdField = UCase(IdField)
-        If Mode = shPageMode.Append Or Mode = shPageMode.Edit Then
-            If Mode = shPageMode.Append Then
+        If Mode = shPageMode.shPageMode_Insert Or Mode = shPageMode.shPageMode_Edit Then
+            If Mode = shPageMode.shPageMode_Insert Then
                 'in maxIDfield insert max id value for key id field
                 If IdField <> "" Then
                     If ConfigurationManager.AppSettings("Generation_Of_IdField_Values") = "maxid" Then
@@ -368,14 +368,14 @@ Public Class SHARC_Page
                 ColumnValue = NextField.value
 
                 'Making sure that append should always retrieve the current id value from appsetting
-                If Mode = shPageMode.Append And ColumnName = IdField Then
+                If Mode = shPageMode.shPageMode_Insert And ColumnName = IdField Then
                     ColumnValue = IdValue
                 ElseIf ColumnValue = "" Then
                     'handling of empty string by setting it to null
                     ColumnValue = "NULL"
                 End If
                 strInsert_InnerColumn = strInsert_InnerColumn & "," & ColumnName
-                If Mode = shPageMode.Append Then
+                If Mode = shPageMode.shPageMode_Insert Then
                     If ColumnValue <> "NULL" Then
 
                         Select Case CInt(NextField.datatype)
@@ -388,7 +388,7 @@ Public Class SHARC_Page
                         'if column value is null in bo collection
                         strInsert_InnerValue = strInsert_InnerValue & ",NULL"
                     End If
-                ElseIf Mode = shPageMode.Edit Then
+                ElseIf Mode = shPageMode.shPageMode_Edit Then
                     If ColumnValue <> "NULL" Then
 
                         Select Case CInt(NextField.datatype)
@@ -402,13 +402,13 @@ Public Class SHARC_Page
                     End If
                 End If
             Next
-            If Mode = shPageMode.Append Then
+            If Mode = shPageMode.shPageMode_Insert Then
                 If strInsert_InnerValue <> "" Then
                     strInsert_InnerColumn = Mid(strInsert_InnerColumn, 2)
                     strInsert_InnerValue = Mid(strInsert_InnerValue, 2)
                     strInsertSql = "Insert into " & p_TableName & "(" & strInsert_InnerColumn & ") values (" & strInsert_InnerValue & ")"
                 End If
-            ElseIf Mode = shPageMode.Edit Then
+            ElseIf Mode = shPageMode.shPageMode_Edit Then
                 If strUpdate_Inner <> "" Then
                     strUpdateSql = "Update " & p_TableName & " set " & Mid(strUpdate_Inner, 3) & " where " & IdField & " ='" & Replace(IdValue, "'", "''") & "'"
                 End If
@@ -419,7 +419,7 @@ Public Class SHARC_Page
             If strUpdateSql <> "" Then
                 sharcExecute(strUpdateSql, enum_SharcExecType.ExecNonQuery)
             End If
-        ElseIf Mode = shPageMode.Delete Then
+        ElseIf Mode = shPageMode.shPageMode_Delete Then
             sharcExecute("delete from " & p_TableName & " where " & IdField & " ='" & Replace(IdValue, "'", "''") & "'", enum_SharcExecType.ExecNonQuery)
         End If
         Session.Contents("saved") = "True"
@@ -446,8 +446,8 @@ Public Class SHARC_Page
         Dim strUpdate_Inner As String = ""
 
         IdField = UCase(IdField)
-        If Mode = shPageMode.Append Or Mode = shPageMode.Edit Then
-            If Mode = shPageMode.Append Then
+        If Mode = shPageMode.shPageMode_Insert Or Mode = shPageMode.shPageMode_Edit Then
+            If Mode = shPageMode.shPageMode_Insert Then
                 'in maxIDfield insert max id value for key id field
                 If IdField <> "" Then
                     If ConfigurationManager.AppSettings("Generation_Of_IdField_Values") = "maxid" Then
@@ -468,14 +468,14 @@ Public Class SHARC_Page
                 ColumnValue = NextField.value
 
                 'Making sure that append should always retrieve the current id value from appsetting
-                If Mode = shPageMode.Append And ColumnName = IdField Then
+                If Mode = shPageMode.shPageMode_Insert And ColumnName = IdField Then
                     ColumnValue = IdValue
                 ElseIf ColumnValue = "" Then
                     'handling of empty string by setting it to null
                     ColumnValue = "NULL"
                 End If
                 strInsert_InnerColumn = strInsert_InnerColumn & "," & ColumnName
-                If Mode = shPageMode.Append Then
+                If Mode = shPageMode.shPageMode_Insert Then
                     If ColumnValue <> "NULL" Then
 
                         Select Case CInt(NextField.datatype)
@@ -488,7 +488,7 @@ Public Class SHARC_Page
                         'if column value is null in bo collection
                         strInsert_InnerValue = strInsert_InnerValue & ",NULL"
                     End If
-                ElseIf Mode = shPageMode.Edit Then
+                ElseIf Mode = shPageMode.shPageMode_Edit Then
                     If ColumnValue <> "NULL" Then
 
                         Select Case CInt(NextField.datatype)
@@ -502,13 +502,13 @@ Public Class SHARC_Page
                     End If
                 End If
             Next
-            If Mode = shPageMode.Append Then
+            If Mode = shPageMode.shPageMode_Insert Then
                 If strInsert_InnerValue <> "" Then
                     strInsert_InnerColumn = Mid(strInsert_InnerColumn, 2)
                     strInsert_InnerValue = Mid(strInsert_InnerValue, 2)
                     strInsertSql = "Insert into " & p_TableName & "(" & strInsert_InnerColumn & ") values (" & strInsert_InnerValue & ")"
                 End If
-            ElseIf Mode = shPageMode.Edit Then
+            ElseIf Mode = shPageMode.shPageMode_Edit Then
                 If strUpdate_Inner <> "" Then
                     strUpdateSql = "Update " & p_TableName & " set " & Mid(strUpdate_Inner, 3) & " where " & IdField & " ='" & Replace(IdValue, "'", "''") & "'"
                 End If
@@ -519,7 +519,7 @@ Public Class SHARC_Page
             If strUpdateSql <> "" Then
                 sharcExecute(strUpdateSql, enum_SharcExecType.ExecNonQuery)
             End If
-        ElseIf Mode = shPageMode.Delete Then
+        ElseIf Mode = shPageMode.shPageMode_Delete Then
             sharcExecute("delete from " & p_TableName & " where " & IdField & " ='" & Replace(IdValue, "'", "''") & "'", enum_SharcExecType.ExecNonQuery)
         End If
         Session.Contents("saved") = "True"
@@ -633,7 +633,7 @@ Public Class SHARC_Page
                 'Condition 1: IF THE COLLECTION IS BUILT FOR DISPLAY PURPOSE. THIS IS USED FOR SAVEGRID            
                 'Condition 2: ASSOCIATED TABLE NAME IS MATCHING WHAT IS PASSED THRU QUERY AND OPERATION GROUP MATCHES OR IS BLANK
                 'IN BOTH CASES THE FIELDNAME MUST NOT BE BLANK
-                If (p_CollectionBuildMode = shPageMode.Display Or (strTableName.ToString.ToUpper = p_TargetTableName.ToUpper AndAlso (strOperationGroup = "" Or (strOperationGroup <> "" AndAlso strOperationGroup = p_OperationGroup)))) And strColumnName.ToString <> "" Then
+                If (p_CollectionBuildMode = shPageMode.shPageMode_Search Or (strTableName.ToString.ToUpper = p_TargetTableName.ToUpper AndAlso (strOperationGroup = "" Or (strOperationGroup <> "" AndAlso strOperationGroup = p_OperationGroup)))) And strColumnName.ToString <> "" Then
                     Select Case objControl.GetType.ToString
                         Case "WELMERIA.Web.ServerControls.SHARCDropDownList"
                             If Not objControl.selecteditem Is Nothing Then
@@ -792,7 +792,7 @@ Public Class SHARC_Page
         Dim strCurrentForm As String
         Dim strCurrentValue As String
         Dim objCurrentReference As Object
-        If Mode = shPageMode.Edit Or Mode = shPageMode.Delete Then
+        If Mode = shPageMode.shPageMode_Edit Or Mode = shPageMode.shPageMode_Delete Then
             dtrCurrentForm = sharcExecute(p_Query, enum_SharcExecType.ExecReader)
             If dtrCurrentForm.Read() Then BuildColumnNameValueCollection(Me.Page, totalfields, p_TableName, Mode)
             Dim NextFormField As Object
@@ -853,7 +853,7 @@ Public Class SHARC_Page
         Dim strCurrentForm As String
         Dim objCurrentValue As Object
         Dim objCurrentReference As Object
-        If Mode = shPageMode.Edit Or Mode = shPageMode.Delete Then
+        If Mode = shPageMode.shPageMode_Edit Or Mode = shPageMode.shPageMode_Delete Then
             If p_ParentObject Is Nothing Then 'Change for Simpler Grid
                 BuildColumnNameValueCollection(Me.Page, totalfields, p_TableName, Mode)
             Else
@@ -951,7 +951,7 @@ Public Class SHARC_Page
 
         Dim DF As System.Globalization.DateTimeFormatInfo
 
-        If Mode = shPageMode.Edit Or Mode = shPageMode.Delete Then
+        If Mode = shPageMode.shPageMode_Edit Or Mode = shPageMode.shPageMode_Delete Then
             If p_ParentObject Is Nothing Then 'Change for Simpler Grid
                 BuildColumnNameValueCollection(Me.Page, totalfields, p_TableName, Mode)
             Else
@@ -1120,7 +1120,7 @@ Public Class SHARC_Page
     End Function
 
     Protected Sub LoadQuery()
-        If Mode = shPageMode.Querize Then
+        If Mode = shPageMode.shPageMode_Search Then
             Dim strFullControlId, strControlIdPurpose, strControlIdFieldName, strCurrentValue As String
 
             'Note: ControlId will follow <controlpurpose>_db_<databasefieldname>

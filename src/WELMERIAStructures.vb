@@ -10,15 +10,9 @@ Namespace Global.WELMERIA.Web.Structures
         End Enum
 
         Public Enum shPageMode
-            Append = 1
             shPageMode_Insert = 1
-            Edit = 2
-            shModeEdit = 2
             shPageMode_Edit = 2
-            Delete = 3
             shPageMode_Delete = 3
-            Display = 4
-            Querize = 4
             shPageMode_Search = 4
         End Enum
 

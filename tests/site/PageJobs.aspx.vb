@@ -39,7 +39,7 @@ Public Class PageJobs
                 BaseTableName = Request("table")
                 FillDataGrid(grdRows)
             Case "gridsave"
-                Mode = shPageMode.Display
+                Mode = shPageMode.shPageMode_Search
                 Try
                     SaveGridControlsToTable(pnlGrid, "[User]")
                     Out(GIdentityValue)
