@@ -326,16 +326,16 @@ Public Class SHARC_UserPage
                 CData = strCriteria.value
                 If CData <> "" And CData <> "-1" Then
                     Select Case strCriteria.datatype
-                        Case shDataType.shDatatype_text
+                        Case shDataType.sdtString
                             If strCriteria.comparisionsymbol = "=" Then
                                 where = where & " and " & CName & " like '" & Replace(CData, "'", "''") & "%'"
                             Else
                                 where = where & " and " & CName & strCriteria.comparisionsymbol & "'" & Replace(CData, "'", "''") & "'"
                             End If
-                        Case shDataType.shDatatype_number
+                        Case shDataType.sdtDecimal
                             If CData = "on" Then CData = 1
                             where = where & " and " & CName & strCriteria.comparisionsymbol & SqlNumber(CData)
-                        Case shDataType.shDatatype_Date
+                        Case shDataType.sdtDate
                             where = where & " and " & CName & strCriteria.comparisionsymbol & "'" & Replace(CData, "'", "''") & "'"
                         Case Else
                             where = ""
@@ -386,11 +386,11 @@ Public Class SHARC_UserPage
                 If Mode = shPageMode.shPageMode_Insert Then
                     If CData <> "NULL" Then
                         Select Case strCriteria.datatype
-                            Case shDataType.shDatatype_text
+                            Case shDataType.sdtString
                                 values = values & ",'" & Replace(CData, "'", "''") & "'"
-                            Case shDataType.shDatatype_number
+                            Case shDataType.sdtDecimal
                                 values = values & "," & SqlNumber(CData)
-                            Case shDataType.shDatatype_Date
+                            Case shDataType.sdtDate
                                 values = values & ",'" & Replace(CData, "'", "''") & "'"
                         End Select
                     Else
@@ -400,11 +400,11 @@ Public Class SHARC_UserPage
                 ElseIf Mode = shPageMode.shPageMode_Edit Then
                     If CData <> "NULL" Then
                         Select Case strCriteria.datatype
-                            Case shDataType.shDatatype_text
+                            Case shDataType.sdtString
                                 strupdate = strupdate & " , " & CName & "='" & Replace(CData, "'", "''") & "'"
-                            Case shDataType.shDatatype_number
+                            Case shDataType.sdtDecimal
                                 strupdate = strupdate & " , " & CName & "=" & SqlNumber(CData)
-                            Case shDataType.shDatatype_Date
+                            Case shDataType.sdtDate
                                 strupdate = strupdate & " , " & CName & "='" & Replace(CData, "'", "''") & "'"
                         End Select
                     Else
@@ -473,11 +473,11 @@ Public Class SHARC_UserPage
                     If CData <> "NULL" Then
 
                         Select Case strCriteria.datatype
-                            Case shDataType.shDatatype_text
+                            Case shDataType.sdtString
                                 values = values & ",'" & Replace(CData, "'", "''") & "'"
-                            Case shDataType.shDatatype_number
+                            Case shDataType.sdtDecimal
                                 values = values & "," & SqlNumber(CData)
-                            Case shDataType.shDatatype_Date
+                            Case shDataType.sdtDate
                                 values = values & ",'" & Replace(CData, "'", "''") & "'"
                         End Select
                     Else
@@ -487,9 +487,9 @@ Public Class SHARC_UserPage
                 ElseIf Mode = shPageMode.shPageMode_Edit Then
                     If CData <> "NULL" Then
                         Select Case strCriteria.datatype
-                            Case shDataType.shDatatype_number
+                            Case shDataType.sdtDecimal
                                 strupdate = strupdate & " , " & CName & "=" & SqlNumber(CData)
-                            Case shDataType.shDatatype_Date
+                            Case shDataType.sdtDate
                                 strupdate = strupdate & " , " & CName & "='" & Replace(CData, "'", "''") & "'"
                             Case Else
                                 strupdate = strupdate & " , " & CName & "='" & Replace(CData, "'", "''") & "'"
@@ -548,14 +548,14 @@ Public Class SHARC_UserPage
             If strCriteria.IsPrimaryKeyColumn = False Then
                 If cData <> "NULL" Then
                     Select Case strCriteria.datatype
-                        Case shDataType.shDatatype_text
+                        Case shDataType.sdtString
                             strupdate = strupdate & " , " & cname & "='" & Replace(cData, "'", "''") & "'"
                             values = values & ",'" & Replace(cData, "'", "''") & "'"
 
-                        Case shDataType.shDatatype_number
+                        Case shDataType.sdtDecimal
                             strupdate = strupdate & " , " & cname & "=" & SqlNumber(cData)
                             values = values & "," & SqlNumber(cData)
-                        Case shDataType.shDatatype_Date
+                        Case shDataType.sdtDate
                             strupdate = strupdate & " , " & cname & "='" & Replace(cData, "'", "''") & "'"
                             values = values & ",'" & Replace(cData, "'", "''") & "'"
                     End Select
@@ -566,13 +566,13 @@ Public Class SHARC_UserPage
             Else 'Primary Key Column
                 If cData <> "NULL" Then
                     Select Case strCriteria.datatype
-                        Case shDataType.shDatatype_text
+                        Case shDataType.sdtString
                             strupdate_where = strupdate_where & " and " & cname & "='" & Replace(cData, "'", "''") & "'"
                             values = values & ",'" & Replace(cData, "'", "''") & "'"
-                        Case shDataType.shDatatype_number
+                        Case shDataType.sdtDecimal
                             strupdate_where = strupdate_where & " and " & cname & "=" & SqlNumber(cData)
                             values = values & "," & SqlNumber(cData)
-                        Case shDataType.shDatatype_Date
+                        Case shDataType.sdtDate
                             strupdate_where = strupdate_where & " and " & cname & "='" & Replace(cData, "'", "''") & "'"
                             values = values & ",'" & Replace(cData, "'", "''") & "'"
                     End Select
@@ -674,13 +674,13 @@ Public Class SHARC_UserPage
                         End If
                     ElseIf ctrltype1 = "WELMERIA.Web.ServerControls.SHARCCheckBox" Then
                         Select Case cData
-                            Case shDataType.shDatatype_text
+                            Case shDataType.sdtString
                                 If objControl.checked = True Then
                                     value = "S"
                                 Else
                                     value = "N"
                                 End If
-                            Case shDataType.shDatatype_number
+                            Case shDataType.sdtDecimal
                                 If objControl.checked = True Then
                                     value = "1"
                                 Else
@@ -708,12 +708,12 @@ Public Class SHARC_UserPage
                     p_ObjCollection(length).ColumnName = cname
 
                     Select Case LCase(cData)
-                        Case shDataType.shDatatype_number
-                            p_ObjCollection(length).DataType = shDataType.shDatatype_number
-                        Case shDataType.shDatatype_Date
-                            p_ObjCollection(length).DataType = shDataType.shDatatype_Date
+                        Case shDataType.sdtDecimal
+                            p_ObjCollection(length).DataType = shDataType.sdtDecimal
+                        Case shDataType.sdtDate
+                            p_ObjCollection(length).DataType = shDataType.sdtDate
                         Case Else
-                            p_ObjCollection(length).DataType = shDataType.shDatatype_text
+                            p_ObjCollection(length).DataType = shDataType.sdtString
                     End Select
 
                     p_ObjCollection(length).Value = value
@@ -856,7 +856,7 @@ Public Class SHARC_UserPage
                 If TypeOf (ObjReference) Is SHARCTextBox Then
                     strdatatype = datatype
                     Select Case strdatatype
-                        Case shDataType.shDatatype_Date
+                        Case shDataType.sdtDate
                             ObjReference.text = ConvertMMDDYYYYtoDDMMYYYY((dr(cname).ToString))
                         Case Else
                             ObjReference.text = data
@@ -872,13 +872,13 @@ Public Class SHARC_UserPage
 
                 ElseIf TypeOf (ObjReference) Is SHARCCheckBox Then
                     Select Case datatype
-                        Case shDataType.shDatatype_text
+                        Case shDataType.sdtString
                             If data = "S" Then
                                 ObjReference.checked = True
                             Else
                                 ObjReference.checked = False
                             End If
-                        Case shDataType.shDatatype_number
+                        Case shDataType.sdtDecimal
                             If data = "1" Or data.ToString = "True" Then
                                 ObjReference.checked = True
                             Else
@@ -927,7 +927,7 @@ Public Class SHARC_UserPage
                 If TypeOf (ObjReference) Is SHARCTextBox Or TypeOf (ObjReference) Is SHARCLabel Then
                     strdatatype = datatype
                     Select Case strdatatype
-                        Case shDataType.shDatatype_Date
+                        Case shDataType.sdtDate
                             ObjReference.text = ConvertMMDDYYYYtoDDMMYYYY(data)
                         Case Else
                             ObjReference.text = data
@@ -946,13 +946,13 @@ Public Class SHARC_UserPage
 
                 ElseIf TypeOf (ObjReference) Is SHARCCheckBox Then
                     Select Case datatype
-                        Case shDataType.shDatatype_text
+                        Case shDataType.sdtString
                             If data = "S" Then
                                 ObjReference.checked = True
                             Else
                                 ObjReference.checked = False
                             End If
-                        Case shDataType.shDatatype_number
+                        Case shDataType.sdtDecimal
                             If data = "1" Or data.ToString = "True" Then
                                 ObjReference.checked = True
                             Else
@@ -989,7 +989,7 @@ Public Class SHARC_UserPage
                 datatype = strCriteria.datatype
                 ObjReference = strCriteria.objReference
                 data = CallByName(p_ObjBusinessClass, "db" & cname, CallType.Get)
-                If datatype = shDataType.shDatatype_Date Then
+                If datatype = shDataType.sdtDate Then
                     If IsDBNull(data) OrElse (data Is Nothing) OrElse data = System.DateTime.MinValue Then
                         data = ""
                     Else
@@ -1008,7 +1008,7 @@ Public Class SHARC_UserPage
                 If TypeOf (ObjReference) Is SHARCTextBox Or TypeOf (ObjReference) Is SHARCLabel Then
                     strdatatype = datatype
                     Select Case strdatatype
-                        Case shDataType.shDatatype_Date
+                        Case shDataType.sdtDate
                             ObjReference.text = removeTimeFromDate(data)
                         Case Else
                             ObjReference.text = data
@@ -1027,13 +1027,13 @@ Public Class SHARC_UserPage
 
                 ElseIf TypeOf (ObjReference) Is SHARCCheckBox Then
                     Select Case datatype
-                        Case shDataType.shDatatype_text
+                        Case shDataType.sdtString
                             If data = "S" Then
                                 ObjReference.checked = True
                             Else
                                 ObjReference.checked = False
                             End If
-                        Case shDataType.shDatatype_number
+                        Case shDataType.sdtDecimal
                             If data = "1" Or data.ToString = "True" Then
                                 ObjReference.checked = True
                             Else

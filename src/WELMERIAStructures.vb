@@ -16,15 +16,13 @@ Namespace Global.WELMERIA.Web.Structures
             shPageMode_Search = 4
         End Enum
 
+        ' The numeric types share one value: the save code writes numbers under sdtDecimal.
         Public Enum shDataType
             sdtString = 0
-            shDatatype_text = 0
             sdtDecimal = 1
             sdtLong = 1
             sdtInteger = 1
-            shDatatype_number = 1
             sdtDate = 2
-            shDatatype_Date = 2
         End Enum
 
         Public Enum shRegisterJsScript
