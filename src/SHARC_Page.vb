@@ -1325,11 +1325,11 @@ Public Class SHARC_Page
         End If
     End Sub
 
-    Protected Sub DisplayAlertMessage(ByVal p_strMessage As String, Optional ByVal p_shRegisterJsScript As shRegisterJsScript = 1)
+    Protected Sub DisplayAlertMessage(ByVal p_strMessage As String, Optional ByVal p_shRegisterJsScript As shRegisterJsScript = shRegisterJsScript.ClientScript)
         p_strMessage = "alert(""" & p_strMessage & """);"
-        If p_shRegisterJsScript = 1 Then
+        If p_shRegisterJsScript = shRegisterJsScript.ClientScript Then
             WriteClientScriptToBrowser("Anything Reg", p_strMessage)
-        ElseIf p_shRegisterJsScript = 2 Then
+        ElseIf p_shRegisterJsScript = shRegisterJsScript.ScriptManager Then
             WriteClientScriptManagerToBrowser("Anything Reg", p_strMessage)
         End If
     End Sub

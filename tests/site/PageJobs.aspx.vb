@@ -104,7 +104,7 @@ Public Class PageJobs
                 Out(RedirectUrl(Response, "Master"), ValidSession)
             Case "scriptmanager"
                 Form.Controls.AddAt(0, New ScriptManager)
-                DisplayAlertMessage("hello two", 2)
+                DisplayAlertMessage("hello two", shRegisterJsScript.ScriptManager)
                 WriteClientScriptManagerToBrowser("k3", "<script language='javascript'>var a3=3;</script>")
             Case "popup"
                 OpenPopupWindows("Popup.aspx")
