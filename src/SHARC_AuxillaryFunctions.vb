@@ -81,8 +81,6 @@ Public Module SHARC_AuxillaryFunctions
             ' reordered nor padded.
             DateSeperator = "."
             ConvertMMDDYYYYtoDDMMYYYY = Left(Trim(p_mmddyyyy), 10)
-
-            ConvertMMDDYYYYtoDDMMYYYY = ConvertMMDDYYYYtoDDMMYYYY
             Exit Function
         End If
         Index1 = InStr(p_mmddyyyy, DateSeperator)
@@ -135,15 +133,13 @@ Public Module SHARC_AuxillaryFunctions
         ElseIf InStr(p_datetime, ".") > 0 Then
             DateSeperator = "."
             removeTimeFromDate = Left(Trim(p_datetime), 10)
-
-            removeTimeFromDate = removeTimeFromDate
             Exit Function
         End If
         Index1 = InStr(p_datetime, DateSeperator)
         Index2 = InStr(Index1 + 1, p_datetime, DateSeperator)
 
-        mm = Mid(p_datetime, 1, Index1 - 1).ToString.PadLeft(2, Chr(48))
-        dd = Mid(p_datetime, Index1 + 1, Index2 - Index1 - 1).ToString.PadLeft(2, Chr(48))
+        mm = Mid(p_datetime, 1, Index1 - 1).PadLeft(2, "0"c)
+        dd = Mid(p_datetime, Index1 + 1, Index2 - Index1 - 1).PadLeft(2, "0"c)
 
         TimeStartsAt = InStr(Index2, p_datetime, " ", vbTextCompare)
 
@@ -182,15 +178,13 @@ Public Module SHARC_AuxillaryFunctions
         ElseIf InStr(p_mmddyyyy, ".") > 0 Then
             DateSeperator = "."
             ConvertDDMMYYYYtoDDMMYYYY = Left(Trim(p_mmddyyyy), 10)
-
-            ConvertDDMMYYYYtoDDMMYYYY = ConvertDDMMYYYYtoDDMMYYYY
             Exit Function
         End If
         Index1 = InStr(p_mmddyyyy, DateSeperator)
         Index2 = InStr(Index1 + 1, p_mmddyyyy, DateSeperator)
 
-        Mm = Mid(p_mmddyyyy, 1, Index1 - 1).ToString.PadLeft(2, Chr(48))
-        Dd = Mid(p_mmddyyyy, Index1 + 1, Index2 - Index1 - 1).ToString.PadLeft(2, Chr(48))
+        Mm = Mid(p_mmddyyyy, 1, Index1 - 1).PadLeft(2, "0"c)
+        Dd = Mid(p_mmddyyyy, Index1 + 1, Index2 - Index1 - 1).PadLeft(2, "0"c)
 
         TimeStartsAt = InStr(Index2, p_mmddyyyy, " ", vbTextCompare)
 
