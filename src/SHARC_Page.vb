@@ -69,12 +69,10 @@ Public Class SHARC_Page
             CContext.Items("dsTranslationKeys") = ds
         End If
 
-        '-----------------FWK-14
         If Session.Contents("sharc_listing_itemsperpage") = "" Then
             Session.Contents("sharc_listing_itemsperpage") = ConfigurationManager.AppSettings("listing_itemsperpage")
         End If
         shItemsPerPageInListing = Session.Contents("sharc_listing_itemsperpage")
-        '----------------- END FWK-14
 
     End Sub
 
