@@ -18,7 +18,7 @@ Public Class SHARC_ErrorLogger
         MyBase.New(message, innerException)
         LogError(formname, message)
         If Not innerException Is Nothing Then
-            LogError(formname, innerException.Message.ToString)
+            LogError(formname, innerException.Message)
         End If
     End Sub
 
@@ -26,11 +26,11 @@ Public Class SHARC_ErrorLogger
         Dim currentContext As HttpContext = HttpContext.Current
 
         Dim filePath As String = currentContext.Server.MapPath(ConfigurationManager.AppSettings.Item("ErrorLogFile"))
-        Dim offset_from_GMT_ As Integer
-        offset_from_GMT_ = TimeZoneInfo.Local.GetUtcOffset(Date.Now).Hours
+        Dim offset_from_GMT As Integer
+        offset_from_GMT = TimeZoneInfo.Local.GetUtcOffset(Date.Now).Hours
         Dim offset_str As String
-        If offset_from_GMT_ > 0 Then offset_str = "+" Else offset_str = ""
-        Dim currentTime As String = DateTime.Now.Year.ToString & "." & DateTime.Now.Month.ToString & "." & DateTime.Now.Day.ToString & " @ " & DateTime.Now.Hour.ToString & ":" & DateTime.Now.Minute.ToString & ":" & DateTime.Now.Second.ToString & " (GMT " & offset_str & offset_from_GMT_.ToString & ")"
+        If offset_from_GMT > 0 Then offset_str = "+" Else offset_str = ""
+        Dim currentTime As String = DateTime.Now.Year.ToString & "." & DateTime.Now.Month.ToString & "." & DateTime.Now.Day.ToString & " @ " & DateTime.Now.Hour.ToString & ":" & DateTime.Now.Minute.ToString & ":" & DateTime.Now.Second.ToString & " (GMT " & offset_str & offset_from_GMT.ToString & ")"
 
         Dim sw As StreamWriter
 

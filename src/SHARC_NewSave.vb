@@ -18,11 +18,10 @@ Public Class SHARC_NewSave
     Dim intSave As Int16
 
     Public Sub New()
-        Dim sspc As New SHARC_Connection
-        Dim objCon2 As New SHARC_Connection
+        Dim objCon As New SHARC_Connection
 
         odbConn = New OleDbConnection
-        odbConn.ConnectionString = objCon2.BuildConnectionString
+        odbConn.ConnectionString = objCon.BuildConnectionString
 
     End Sub
 
@@ -241,8 +240,6 @@ Public Class SHARC_NewSave
             intSave = 1
 
         Catch ex As Exception
-            Dim strotherErr As String = "Concurrency Violation Occured :" & vbCrLf
-
             intSave = 0
             Throw ex
         End Try

@@ -796,11 +796,10 @@ Public Class SHARC_Page
             Dim NextFormField As Object
             For Each NextFormField In totalfields
                 If Not IsNothing(NextFormField.columnname) Then
-                    Dim MyField As Object = NextFormField
-                    strCurrentForm = MyField.ColumnName
-                    strCurrentDataType = MyField.datatype
-                    strCurrentValue = MyField.Value
-                    objCurrentReference = MyField.objReference
+                    strCurrentForm = NextFormField.ColumnName
+                    strCurrentDataType = NextFormField.datatype
+                    strCurrentValue = NextFormField.Value
+                    objCurrentReference = NextFormField.objReference
                     If IsDBNull(dtrCurrentForm(strCurrentForm)) Then
                         strCurrentValue = ""
                     Else
@@ -861,10 +860,9 @@ Public Class SHARC_Page
 
             For Each NextFormField In totalfields
                 If Not IsNothing(NextFormField.columnname) Then
-                    Dim MyField As Object = NextFormField
-                    strCurrentForm = MyField.ColumnName
-                    strCurrentDataType = MyField.datatype
-                    objCurrentReference = MyField.objReference
+                    strCurrentForm = NextFormField.ColumnName
+                    strCurrentDataType = NextFormField.datatype
+                    objCurrentReference = NextFormField.objReference
                     objCurrentValue = CallByName(p_ObjBusinessClass, "db" & strCurrentForm, CallType.Get)
                     If objCurrentValue Is Nothing OrElse objCurrentValue.GetType.Name.ToLower <> "datetime" Then
                         If IsDBNull(objCurrentValue) Or objCurrentValue Is Nothing Then
@@ -959,10 +957,9 @@ Public Class SHARC_Page
 
             For Each NextFormField In totalfields
                 If Not IsNothing(NextFormField.columnname) Then
-                    Dim MyField As Object = NextFormField
-                    strCurrentForm = MyField.ColumnName
-                    strCurrentDataType = MyField.datatype
-                    objCurrentReference = MyField.objReference
+                    strCurrentForm = NextFormField.ColumnName
+                    strCurrentDataType = NextFormField.datatype
+                    objCurrentReference = NextFormField.objReference
                     objCurrentValue = CallByName(p_ObjBusinessClass, "db" & strCurrentForm, CallType.Get)
                     If strCurrentDataType = shDataType.sdtDate Then
                         If IsDBNull(objCurrentValue) OrElse objCurrentValue Is Nothing OrElse objCurrentValue = Date.MinValue Then
@@ -1357,9 +1354,7 @@ Public Class SHARC_Page
     End Sub
 
     Public Shared Function RedirectUrl(ByVal p_Response As HttpResponse, ByVal p_MasterPage As String) As String
-        Dim CURL As String
-        CURL = p_Response.ApplyAppPathModifier(p_MasterPage & ".aspx")
-        Return (CURL)
+        Return p_Response.ApplyAppPathModifier(p_MasterPage & ".aspx")
     End Function
 
     Public Sub New()

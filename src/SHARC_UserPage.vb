@@ -664,15 +664,13 @@ Public Class SHARC_UserPage
                 strOperationGroup = objControl.OperationGroup.ToString
 
                 If (p_CollectionBuildMode = shPageMode.shPageMode_Search Or (tablename.ToString.ToUpper = p_TargetTableName.ToUpper AndAlso (strOperationGroup = "" Or p_OperationGroup = strOperationGroup))) And cname.ToString <> "" Then
-                    Dim ctrltype1 As String
-                    ctrltype1 = objControl.GetType.ToString
-                    If ctrltype1 = "WELMERIA.Web.ServerControls.SHARCDropDownList" Then
+                    If ctrltype = "WELMERIA.Web.ServerControls.SHARCDropDownList" Then
                         If Not objControl.selecteditem Is Nothing Then
                             value = objControl.selecteditem.value
                         Else
                             value = ""
                         End If
-                    ElseIf ctrltype1 = "WELMERIA.Web.ServerControls.SHARCCheckBox" Then
+                    ElseIf ctrltype = "WELMERIA.Web.ServerControls.SHARCCheckBox" Then
                         Select Case cData
                             Case shDataType.sdtString
                                 If objControl.checked = True Then
@@ -688,14 +686,14 @@ Public Class SHARC_UserPage
                                 End If
                         End Select
 
-                    ElseIf ctrltype1 = "WELMERIA.Web.ServerControls.SHARCCalendar" Then
+                    ElseIf ctrltype = "WELMERIA.Web.ServerControls.SHARCCalendar" Then
                         If objControl.SelectedDate Is Nothing Then
                             value = "NULL"
                         Else
-                            value = CStr(objControl.SelectedDate.Day & "/" & objControl.SelectedDate.Month & "/" & objControl.SelectedDate.Year)
+                            value = objControl.SelectedDate.Day & "/" & objControl.SelectedDate.Month & "/" & objControl.SelectedDate.Year
                         End If
                     Else
-                        value = CStr(objControl.text)
+                        value = objControl.text
                     End If
 
                     If p_ObjCollection Is Nothing Then
@@ -721,12 +719,12 @@ Public Class SHARC_UserPage
 
                     Dim mem1 As Array = objControl.GetType.GetMember("QueryComparisionSymbol")
                     If mem1.Length = 1 Then
-                        p_ObjCollection(length).ComparisionSymbol = CStr(objControl.QueryComparisionSymbol())
+                        p_ObjCollection(length).ComparisionSymbol = objControl.QueryComparisionSymbol
                     End If
 
                     Dim mem2 As Array = objControl.GetType.GetMember("PrimaryKeyColumn")
                     If mem2.Length = 1 Then
-                        p_ObjCollection(length).IsPrimaryKeyColumn = CBool(objControl.PrimaryKeyColumn)
+                        p_ObjCollection(length).IsPrimaryKeyColumn = objControl.PrimaryKeyColumn
                     End If
                 End If
 
@@ -857,7 +855,7 @@ Public Class SHARC_UserPage
                     strdatatype = datatype
                     Select Case strdatatype
                         Case shDataType.sdtDate
-                            ObjReference.text = ConvertMMDDYYYYtoDDMMYYYY((dr(cname).ToString))
+                            ObjReference.text = ConvertMMDDYYYYtoDDMMYYYY(dr(cname).ToString)
                         Case Else
                             ObjReference.text = data
                     End Select
@@ -1369,10 +1367,7 @@ Public Class SHARC_UserPage
     End Sub
 
     Public Shared Function RedirectUrl(ByVal p_Response As System.Web.HttpResponse, ByVal p_MasterPage As String) As String
-        Dim Url As String
-
-        Url = p_Response.ApplyAppPathModifier(CStr(p_MasterPage & ".aspx"))
-        Return Url
+        Return p_Response.ApplyAppPathModifier(p_MasterPage & ".aspx")
     End Function
     Protected ReadOnly Property ValidSession() As Boolean
         Get
