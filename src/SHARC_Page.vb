@@ -1540,8 +1540,7 @@ Public Class SHARC_Page
 
                 Dim strTableName As String = objControl.TableName
                 Dim strOperationGroup As String = objControl.OperationGroup.ToString
-                Dim strObjectType As String = objControl.GetType.ToString
-                Select Case strObjectType
+                Select Case objObjectType
                     Case "WELMERIA.Web.ServerControls.SHARCDropDownList"
                         objControl.enabled = bEnable
                     Case "WELMERIA.Web.ServerControls.SHARCCheckBox"
@@ -1581,8 +1580,7 @@ Public Class SHARC_Page
 
                 Dim strTableName As String = objControl.TableName
                 Dim strOperationGroup As String = objControl.OperationGroup.ToString
-                Dim strObjectType As String = objControl.GetType.ToString
-                Select Case strObjectType
+                Select Case objObjectType
                     Case "WELMERIA.Web.ServerControls.SHARCDropDownList"
                         objControl.enabled = False
                     Case "WELMERIA.Web.ServerControls.SHARCCheckBox"
